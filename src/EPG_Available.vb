@@ -267,3 +267,48 @@ Public Class epg_mapping
     <JsonProperty("alpha_channel_name")> Public Property alpha_channel_name As String
 
 End Class
+
+Public Class epg_mapping_store
+
+    Public Shared ReadOnly Property Instance As New epg_mapping_store()
+
+    Public Property EPGMappingList As New ObservableCollection(Of epg_mapping)
+
+    Private Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Gives each live channel named by a mapping the external EPG id and source of that mapping,
+    ''' so the guide and now/next read the external file for it.
+    ''' </summary>
+    Public Sub InjectMappings()
+        Dim mw As MainWindow = CType(Application.Current.MainWindow, MainWindow)
+        For Each map In EPGMappingList
+            For Each chan In mw.Channels.Where(Function(c) c.ChannelName = map.alpha_channel_name)
+                chan.EpgId = map.external_channel_name
+                chan.EpgType = map.identifier
+            Next
+        Next
+    End Sub
+
+End Class
+
+Public Class epg_subscribed
+    <JsonProperty("identifier")> Public Property identifier As String
+End Class
+
+Public Class epg_subscribed_store
+
+    Public Shared ReadOnly Property Instance As New epg_subscribed_store()
+
+    Public Property SubscribedList As New ObservableCollection(Of epg_subscribed)
+
+    Private Sub New()
+    End Sub
+
+End Class
+
+Public Class logentry
+    Public Property Timestamp As Date
+    Public Property Message As String
+End Class

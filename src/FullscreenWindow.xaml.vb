@@ -189,6 +189,15 @@ Partial Public Class FullscreenWindow
     End Sub
 
 
+    ''' <summary>
+    ''' Greys the title bar's close button while popped out: closing there would take the main
+    ''' window's player and controls with it, which only FullscreenToggle moves back.
+    ''' </summary>
+    Public Sub UpdateCloseButtonState()
+        Dim hMenu As IntPtr = GetSystemMenu(New Interop.WindowInteropHelper(Me).Handle, False)
+        EnableMenuItem(hMenu, SC_CLOSE, MF_BYCOMMAND Or If(blnPoppedOut, MF_GRAYED, MF_ENABLED))
+    End Sub
+
     Private Sub Window_ContentRendered(sender As Object, e As EventArgs)
         Topmost = False
     End Sub

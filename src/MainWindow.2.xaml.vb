@@ -44,15 +44,6 @@ Partial Public Class MainWindow
     Public scrEPG As epg
     Public scrEPGSearch As epg_search
 
-    'Controls
-    Friend WithEvents btnLiveTV As Wpf.Ui.Controls.Button
-    Friend WithEvents btnTVSeries As Wpf.Ui.Controls.Button
-    Friend WithEvents btnVOD As Wpf.Ui.Controls.Button
-    Friend WithEvents btnRefreshChannels As Wpf.Ui.Controls.Button
-    Friend WithEvents dgCategory As DataGrid
-    Friend WithEvents dgChannels As DataGrid
-    Friend WithEvents OverlayPopup As Popup
-    Friend WithEvents btnFullScreen As Wpf.Ui.Controls.Image
 
 
     ''' <summary>

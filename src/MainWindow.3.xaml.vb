@@ -10,11 +10,8 @@ Partial Public Class MainWindow
     Inherits Window
 
     Public castables As Object
-    Public libVLC As LibVLCSharp.Shared.LibVLC
-    Public Player As LibVLCSharp.Shared.MediaPlayer, Recorder As LibVLCSharp.Shared.MediaPlayer
-    Public Shared Property streamData As streamdetails
+    Public Recorder As LibVLCSharp.Shared.MediaPlayer
     Public Shared Property currentlyRecording As recordingnow
-    Public Const strGalvitecURL As String = "https://www.media-host.example/"
     Private Const record_mp4_options As String = ":sout=#std{access=file,mux=mp4,dst="
     Private Const record_ts_options As String = ":sout=#file{dst="
     Public recordingTimer As DispatcherTimer
@@ -27,16 +24,6 @@ Partial Public Class MainWindow
     Public fullscreenWindow As FullscreenWindow
     Public scrRecMan As recman
 
-    Friend WithEvents imgHidden As Wpf.Ui.Controls.Image
-    Friend WithEvents RootLayout As Grid
-    Friend WithEvents mainVideoView As LibVLCSharp.WPF.VideoView
-    Friend WithEvents mwCPanelHost As Border
-    Friend WithEvents mwCpanel As Grid
-    Friend WithEvents btnPopOut As Wpf.Ui.Controls.Image
-    Friend WithEvents btnRecordStartStop As Wpf.Ui.Controls.Image
-    Friend WithEvents pbrProgressBar As ProgressBar
-    Friend WithEvents lblAspectRatio As Wpf.Ui.Controls.TextBlock
-    Public WithEvents MainSnackbarPresenter As Wpf.Ui.Controls.SnackbarPresenter
 
     Public Sub AddOrRemovePlaylist(chrAction, objPlaylist, dgDataGrid, strSeriesOrMovieStreamId, strSeriesOrMovieName, chrSeriesOrVod, blnRefreshDataGrid, intPlayId, strContainerExtension, blnShowSnackbar)
         'Add or Delete a Playlist item
@@ -415,7 +402,7 @@ Partial Public Class MainWindow
         If blnShow Then imgHidden.Visibility = Visibility.Visible Else imgHidden.Visibility = Visibility.Hidden
     End Sub
 
-    Private Sub ShowRecMan(strActionMode As String, manualrequest As addmanualrequest)
+    Friend Sub ShowRecMan(strActionMode As String, manualrequest As addmanualrequest)
         scrRecMan = New recman(currentlyRecording, recordingschedulestore.Instance, profile, strActionMode, manualrequest, Nothing)
         Dim blnThisReturn As Boolean = OverlayPopup.IsOpen
         OverlayPopup.IsOpen = False
@@ -578,7 +565,7 @@ Partial Public Class MainWindow
         If chrCode = "I" Then Return "Instant" Else Return "Scheduled"
     End Function
 
-    Private Sub RecordWithoutPlaying(selectedchannel As channel)
+    Friend Sub RecordWithoutPlaying(selectedchannel As channel)
         ' Without an EPG id the programme name stays Nothing. Instant recordings also carry empty
         ' start and stop times.
         Dim objtonow = Nothing

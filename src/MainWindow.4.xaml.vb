@@ -27,42 +27,12 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Shared Property streamData As streamdetails
 
-    ''' <summary>
-    ''' Processes the video stream passed from the API
-    ''' </summary>
-    Public libVLC As LibVLCSharp.Shared.LibVLC
-
-    Public Player As LibVLCSharp.Shared.MediaPlayer
-
     Public Shared strAppVersion As String
 
     Public Shared strLatestVersion As String
 
     Public pauseimage As Uri
 
-    Friend WithEvents mainWin As MainWindow
-    Friend WithEvents btnEPG As Wpf.Ui.Controls.Button
-    Friend WithEvents btnSearch As Wpf.Ui.Controls.Button
-    Friend WithEvents btnChannelManager As Wpf.Ui.Controls.Button
-    Friend WithEvents btnRecordingManager As Wpf.Ui.Controls.Button
-    Friend WithEvents btnSettings As Wpf.Ui.Controls.Button
-    Friend WithEvents btnExit As Wpf.Ui.Controls.Button
-    Friend WithEvents imgFavouriteChannel As System.Windows.Controls.Image
-    Friend WithEvents imgLocked As Wpf.Ui.Controls.Image
-    Friend WithEvents imgBookmark As Wpf.Ui.Controls.Image
-    Friend WithEvents imgRecordings As Wpf.Ui.Controls.Image
-    Friend WithEvents imgDownload As Wpf.Ui.Controls.Image
-    Friend WithEvents imgCast As Wpf.Ui.Controls.Image
-    Friend WithEvents imgPlaylist As Wpf.Ui.Controls.Image
-    Friend WithEvents bdgAlerts As Wpf.Ui.Controls.InfoBadge
-    Friend WithEvents lblQueueNext As Wpf.Ui.Controls.TextBox
-    Friend WithEvents tbLocalTime As Wpf.Ui.Controls.TextBox
-    Friend WithEvents tbUKTime As Wpf.Ui.Controls.TextBox
-    Friend WithEvents tbActiveConnections As Wpf.Ui.Controls.TextBox
-    Friend WithEvents tbMaxConnections As Wpf.Ui.Controls.TextBox
-    Friend WithEvents lblLastConnection As Wpf.Ui.Controls.TextBlock
-    Friend WithEvents VideoContainer As System.Windows.Controls.Grid
-    Friend WithEvents btnPlayPause As Wpf.Ui.Controls.Image
 
     ''' <summary>
     ''' Handle click events for the EPG info button

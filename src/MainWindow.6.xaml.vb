@@ -18,6 +18,7 @@ Partial Public Class MainWindow
         FlushDispatcher()
         AnotherScreenOpen = True
         sf.ShowDialog()
+        UpdateUpdater(AppContext.BaseDirectory, strLatestVersion)
 
         If castables._rendererItems.count > 0 Then
             imgCast.Visibility = Visibility.Visible
@@ -130,7 +131,7 @@ Partial Public Class MainWindow
                     Dim strPlayURL As String = generic.GeneratePlayUrl(strAlphaURL, bytOperatingMode, SE.SelectedEpisode.Id, "", SE.SelectedEpisode.ContainerExtension)
 
                     If strPlayURL IsNot Nothing Then
-                        ConnectAndPlay(streamData, strPlayURL, SE.SelectedEpisode.EpisodeTitle, SE.SelectedEpisode.Id, False, SE.SelectedEpisode.ContainerExtension, -1, Nothing, Nothing)
+                        ConnectAndPlay(streamData, strPlayURL, SE.SelectedEpisode.Title, SE.SelectedEpisode.Id, False, SE.SelectedEpisode.ContainerExtension, -1, Nothing, Nothing)
                     Else
                         generic.ShowMessageBox("Error trying to play - URL not generated!")
                     End If

@@ -257,7 +257,7 @@ Partial Public Class MainWindow
 
                     'Set the Binding Cell of the datagrid to the Movie Name column 
                     DirectCast(dgChannels.Columns(0), DataGridTextColumn).Binding = New Binding("MovieName")
-                    dgChannels.ItemsSource = TVList
+                    dgChannels.ItemsSource = MovieList
 
                     'Update the title bar (Total number of channels)
                     UpdateChannelListCount(bytMode, dgChannels, False)
@@ -389,6 +389,7 @@ Partial Public Class MainWindow
     Private Sub btnRefreshChannels_Click(sender As Object, e As RoutedEventArgs) Handles btnRefreshChannels.Click
 
         ShowChannelUpdate(Me)
+        If bytOperatingMode > 0 Then PopulateCategory(bytOperatingMode, dgCategory)
 
     End Sub
 
@@ -406,7 +407,7 @@ Partial Public Class MainWindow
 
 #Region "Populate Lists"
 
-    Public Sub PopulateCategory(ByVal bytMode As Byte, ByVal dgDatagrid As DataGrid, ByVal filteredCategories As List(Of Category))
+    Public Sub PopulateCategory(ByVal bytMode As Byte, ByVal dgDatagrid As DataGrid, Optional ByVal filteredCategories As List(Of Category) = Nothing)
 
         Try
 
@@ -430,7 +431,7 @@ Partial Public Class MainWindow
                         If objHide.optionType = "H" Or objHide.optionType = "L" Then
 
                             'Find the Category related to this hide or lock request
-                            Dim objCategory As Category = Categories.FirstOrDefault(Function(c) c.CategoryID = objHide.socketName And c.CategoryAttribute = " ")
+                            Dim objCategory As Category = Categories.FirstOrDefault(Function(c) c.CategoryID = objHide.optionId And c.CategoryAttribute = vbNullChar)
                             If objHide.optionType = "H" Then
                                 blnFound = True
                             End If
@@ -479,7 +480,7 @@ Partial Public Class MainWindow
                         If objHide.optionType = "F" Then
 
                             'Find the channel related to this favourite
-                            Dim objChannel As channel = Channels.FirstOrDefault(Function(c) c.ChannelID = objHide.socketName)
+                            Dim objChannel As channel = Channels.FirstOrDefault(Function(c) c.StreamID = objHide.optionId)
 
                             'Set the favourites attributre to F
                             If objChannel IsNot Nothing Then
@@ -513,7 +514,7 @@ Partial Public Class MainWindow
                             For Each objHide In WatchlistStore.Instance.WatchlistList
 
                                 'Find the tvshow related to this watchlist
-                                Dim objShow As tvshow = TvShows.FirstOrDefault(Function(t) t.ShowID = objHide.socketName)
+                                Dim objShow As tvshow = TvShows.FirstOrDefault(Function(t) t.SeriesID = objHide.SeriesOrMovieId)
 
                                 'If it exists set the watchlist flag
                                 If objShow IsNot Nothing Then
@@ -530,7 +531,7 @@ Partial Public Class MainWindow
                             For Each objHide In WatchlistStore.Instance.WatchlistList
 
                                 'Find the movie related to this watchlist
-                                Dim objMovie As movie = Movies.FirstOrDefault(Function(m) m.MovieID = objHide.socketName)
+                                Dim objMovie As movie = Movies.FirstOrDefault(Function(m) m.MovieID = objHide.SeriesOrMovieId)
 
                                 'If it exists set the watchlist flag
                                 If objMovie IsNot Nothing Then
@@ -573,7 +574,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Public Sub PopulateChannelList(ByVal bytMode As Byte, ByVal strCategoryId As String, ByVal chrCategoryAttribute As Char, ByVal dgDatagrid As DataGrid, ByVal filteredChannels As List(Of channel))
+    Public Sub PopulateChannelList(ByVal bytMode As Byte, ByVal strCategoryId As String, ByVal chrCategoryAttribute As Char, ByVal dgDatagrid As DataGrid, Optional ByVal filteredChannels As List(Of channel) = Nothing)
 
         Select Case bytMode
 
@@ -650,7 +651,7 @@ Partial Public Class MainWindow
                 Else
 
                     'Add the tv shows matching this genreid (or those starting with this letter)
-                    TVList = TvShows.Where(Function(c) c.GenreID.Contains(strCategoryId)).ToList
+                    TVList = TvShows.Where(Function(c) c.CategoryId.Contains(strCategoryId)).ToList
 
                 End If
 
@@ -674,7 +675,7 @@ Partial Public Class MainWindow
                 Else
 
                     'Add the movies matching this genreid (or those starting with this letter)
-                    MovieList = Movies.Where(Function(c) c.GenreID.Contains(strCategoryId)).ToList
+                    MovieList = Movies.Where(Function(c) c.CategoryId.Contains(strCategoryId)).ToList
 
                 End If
 

@@ -646,7 +646,7 @@ Partial Public Class recman
         btnSearch.IsEnabled = True
         tabEditor.Focus()
 
-        EditMode = "EDTI"
+        EditMode = "EDIT"
     End Sub
 
 #End Region

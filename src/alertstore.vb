@@ -69,11 +69,9 @@ Public Class alertstore
         Dim strAlertHash As String = generic.GenerateUuidFromStrings(options.Username, Date.Now.ToString, strAlertCode).ToString
         ' New alerts start unread ("N"), so the badge refresh below counts them.
         AlertList.Add(New alert With {.AlertCode = strAlertCode, .AlertText = strAlertText, .CreatedTimestamp = Date.Now, .AlertHash = strAlertHash, .AlertRead = "N"})
-        Dim result As String
-        result = generic.MakeWebCall("https://www.media-service.example/" & "stingray/php/alerting.php?mode=I" &
+        generic.MakeWebCall("https://www.media-service.example/" & "stingray/php/alerting.php?mode=I" &
                  "&username=" & options.Username & "&alertcode=" & strAlertCode & "&alerttext=" &
                   generic.convertToFriendly(strAlertText) & "&alerthash=" & strAlertHash)
-        ' This runs only after the web call returns, so the badge waits for the report.
         RefreshUNAIcon()
     End Sub
 

@@ -145,6 +145,11 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
     Private Sub dgCMCategory_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles dgCMCategory.MouseLeftButtonUp
         CategoryClickedOrChanged()
     End Sub
+    Private Sub CategoryClickedOrChanged()
+        'Lists the channels of the selected category that are not favourites yet:
+        Dim selectedCategory As Category = TryCast(dgCMCategory.SelectedItem, Category)
+        If selectedCategory IsNot Nothing Then mw.PopulateChannelList(bytOpMode, selectedCategory.CategoryID, selectedCategory.CategoryAttribute, dgCMChannels)
+    End Sub
     Private Function SetPINText() As String
         'Adjust the PIN Text depending on whether we're using the default PIN or not.
         Dim strReturnString As String

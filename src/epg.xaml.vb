@@ -266,6 +266,35 @@ Partial Public Class epg
     End Sub
     Dim filteredCategories As List(Of Category)
     Dim filteredChannels As List(Of channel)
+
+    ''' <summary>
+    ''' Opens the guide on the given category and channel; either may be Nothing.
+    ''' </summary>
+    Public Sub New(strCategoryId As String, strStreamId As String)
+        InitializeComponent()
+        mw = CType(Application.Current.MainWindow, MainWindow)
+        profile = CType(Application.Current, Application).userprofile
+        LocalEPGAvailInstance = epg_available_store.Instance.EPGAvailableList
+        LocalEPGLog = epg_available_store.Instance.EPGLog
+        LocalEPGMapping = New ObservableCollection(Of epg_mapping)
+        ProgrammesForChannel = New ObservableCollection(Of epg_programme)
+        filteredCategories = New List(Of Category)
+        filteredChannels = New List(Of channel)
+        MinDate = Today
+        MaxDate = Today.AddDays(7)
+        dpSelectedDate.SelectedDate = Today
+
+        mw.PopulateCategory(1, dgEPGCategory)
+        dgEPGCategory.SelectedItem = TryCast(dgEPGCategory.ItemsSource, List(Of Category))?.FirstOrDefault(Function(c) c.CategoryID = strCategoryId)
+        dgEPGChannels.SelectedItem = TryCast(dgEPGChannels.ItemsSource, List(Of channel))?.FirstOrDefault(Function(c) c.StreamID = strStreamId)
+    End Sub
+
+    Private Sub CategoryClickedOrChanged()
+        Dim selectedCategory As Category = TryCast(dgEPGCategory.SelectedItem, Category)
+        If selectedCategory IsNot Nothing Then
+            mw.PopulateChannelList(1, selectedCategory.CategoryID, selectedCategory.CategoryAttribute, dgEPGChannels, filteredChannels)
+        End If
+    End Sub
     Private Function IsInFilteredCatlist(strCatId As String) As Boolean
 
         If filteredCategories.FirstOrDefault(Function(c) c.CategoryID = strCatId) IsNot Nothing Then

@@ -12,6 +12,7 @@ Public Class settings
         _profile = profile
         ' The folder binding and the Checked handlers use this same profile.
         Me.DataContext = _profile
+        pbPassword.Password = _profile.Password
 
         ' Only query the subscription when both username and password are present.
         If Not String.IsNullOrEmpty(_profile.Username) AndAlso Not String.IsNullOrEmpty(_profile.Password) Then
@@ -19,8 +20,8 @@ Public Class settings
         End If
     End Sub
     ''' <summary>
-    ''' Checked fires only on selection and neither button starts checked, so these values change
-    ''' only when the user picks one.
+    ''' The buttons start at the profile's current choice, so a Checked from that sets the same
+    ''' value again; a new value comes only when the user picks the other button.
     ''' </summary>
     Private Sub rec_ts_Checked(sender As Object, e As RoutedEventArgs)
         CType(Me.DataContext, userdetails).RecordingType = "ts"
@@ -35,6 +36,10 @@ Public Class settings
 
     Private Sub str_hls_Checked(sender As Object, e As RoutedEventArgs)
         CType(Me.DataContext, userdetails).StreamType = "hls"
+    End Sub
+
+    Private Sub pbPassword_PasswordChanged(sender As Object, e As RoutedEventArgs)
+        _profile.Password = pbPassword.Password
     End Sub
 
     Private Sub btnLoginButton_Click(sender As Object, e As RoutedEventArgs) Handles btnLoginButton.Click

@@ -369,7 +369,7 @@ Public Class userdetails
         'VOD (Movies)
     End Function
 
-    Public Async Sub GetSubInfo()
+    Public Async Function GetSubInfo() As Task
         ' Both credentials are needed because they are sent in the request URL.
         If String.IsNullOrEmpty(Username) Or String.IsNullOrEmpty(Password) Then
             ShowMessageBox("Enter Username and Password first!")
@@ -407,7 +407,7 @@ Public Class userdetails
                 LastAlphaLoginDateTime = Nothing
             End Try
         End If
-    End Sub
+    End Function
 
     Public Async Sub GetActiveConnections(blnPause As Boolean)
         'just updates the connect info after pause time

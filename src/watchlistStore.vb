@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports Newtonsoft.Json
 
 Public Class watchlist
-
+    Implements IComparable(Of watchlist)
 
     <JsonProperty("streamid")>
     Public Property SeriesOrMovieId As String
@@ -10,6 +10,13 @@ Public Class watchlist
     Public Property WatchType As Char 's = series  m = movie
     <JsonProperty("watchname")>
     Public Property WatchName As String
+
+    ''' <summary>
+    ''' Entries sort by name.
+    ''' </summary>
+    Public Function CompareTo(other As watchlist) As Integer Implements IComparable(Of watchlist).CompareTo
+        Return String.Compare(WatchName, other.WatchName)
+    End Function
 End Class
 
 ''' <summary>
