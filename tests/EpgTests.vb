@@ -58,7 +58,8 @@ Public Class EpgTests
             Programme("one", day.AddHours(8), day.AddHours(9), "Morning", ""),
             Programme("two", day.AddHours(9), day.AddHours(10), "Other channel", ""),
             Programme("one", day.AddHours(24), day.AddHours(25), "Next day", ""),
-            Programme("one", day.AddHours(10), day.AddHours(11), "After next day", ""))
+            Programme("one", day.AddHours(10), day.AddHours(11), "Listed after the next day", ""))
+        ' The guide is taken to be in time order, so reading stops at the first programme of a later day.
 
         Dim result = epgmodule.GetProgrammes(path, "one", epgmodule.EpgMode.Day, day.Date)
 
