@@ -271,7 +271,7 @@ Partial Public Class epg
     ''' Opens the guide on the given category and channel; either may be Nothing.
     ''' </summary>
     Public Sub New(strCategoryId As String, strStreamId As String)
-        InitializeComponent()
+        ' Set before InitializeComponent: the XAML's bindings read these once, as they raise no notice.
         mw = CType(Application.Current.MainWindow, MainWindow)
         profile = CType(Application.Current, Application).userprofile
         LocalEPGAvailInstance = epg_available_store.Instance.EPGAvailableList
@@ -282,6 +282,7 @@ Partial Public Class epg
         filteredChannels = New List(Of channel)
         MinDate = Today
         MaxDate = Today.AddDays(7)
+        InitializeComponent()
         dpSelectedDate.SelectedDate = Today
 
         mw.PopulateCategory(1, dgEPGCategory)
