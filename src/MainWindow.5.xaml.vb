@@ -58,7 +58,7 @@ Partial Public Class MainWindow
         recordingTimer = CreateTimer(TimeSpan.FromMilliseconds(500), AddressOf RecordingTimer_Tick)
         recordingMonitorTimer = CreateTimer(TimeSpan.FromMinutes(1), AddressOf RecordingMonitorTimer_Tick)
         castingTimer = CreateTimer(TimeSpan.FromMilliseconds(500), AddressOf CastingTimer_Tick)
-        CreateTimer(TimeSpan.FromSeconds(1), AddressOf ClockTimer_Tick).Start()
+        CreateTimer(TimeSpan.FromMilliseconds(250), AddressOf ClockTimer_Tick).Start()
         CreateTimer(TimeSpan.FromMinutes(5), AddressOf FiveMinuteTasksTimer_Tick).Start()
 
         AddHandler profile.AlphaConnectedChanged, AddressOf OnConnectedChanged

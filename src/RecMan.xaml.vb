@@ -122,6 +122,7 @@ Partial Public Class recman
             If IsStrictTime(value) Then
                 _StartTime = value
                 OnPropertyChanged("StartTime")
+                UpdateConcatFields()
             Else
                 OnPropertyChanged("StartTime")
             End If
@@ -139,6 +140,7 @@ Partial Public Class recman
             If IsStrictTime(value) Then
                 _StopTime = value
                 OnPropertyChanged("StopTime")
+                UpdateConcatFields()
             Else
                 OnPropertyChanged("StopTime")
             End If
@@ -732,7 +734,7 @@ Partial Public Class recman
         EditMode = "EDIT"
 
         strTempHash = entry.ScheduleHash
-        Dim curChannel As Object = mw.Channels.Find(Function(c As channel) c.StreamID = entry.StreamId)
+        Dim curChannel As Object = DirectCast(mw, MainWindow).Channels.Find(Function(c As channel) c.StreamID = entry.StreamId)
         Dim CatIdx As Integer = generic.GetCategoryIndex(curChannel.CategoryId)
         dgEditCategory.SelectedIndex = CatIdx
         dgEditCategory.ScrollIntoView(dgEditCategory.Items(CatIdx))
@@ -748,20 +750,12 @@ Partial Public Class recman
         _timeStr = _timeStr.Substring(0, Math.Max(0, _timeStr.Length - 3))
 
         StartRecordingTime.Text = _timeStr
-        ' Only when opened with ActionMode "EDIT" are StartTime and the combined fields set here.
-        ' Otherwise only the control text is set.
-        If ActionMode = "EDIT" Then
-            StartTime = _timeStr
-            UpdateConcatFields()
-        End If
+        StartTime = _timeStr
         _timeStr = entry.DateTimeStop.Substring(Math.Max(0, entry.DateTimeStop.Length - 8))
         _timeStr = _timeStr.Substring(0, Math.Max(0, _timeStr.Length - 3))
 
         StopRecordingTime.Text = _timeStr
-        If ActionMode = "EDIT" Then
-            StopTime = _timeStr
-            UpdateConcatFields()
-        End If
+        StopTime = _timeStr
         tbProgrammeName.Text = entry.ProgrammeName
         SelectedPostRecord = generic.ConvertPostRecord(entry.PostRecordActionCode, "FromNumber")
 

@@ -688,14 +688,14 @@ Module generic
         Stingray.recordingschedulestore.Instance.RecordingScheduleList.Add(itemtoadd)
         Stingray.recordingschedulestore.Instance.SortAndSetLabel(profile.RecordingFolder)
         MakeWebCall("https://www.player-service.example/" & "stingray/php/addschedule.php?scheduleid=" & itemtoadd.ScheduleHash & "&username=" & profile.Username & "&hostname=" & Environment.MachineName &
-                    "&streamid=" & itemtoadd.StreamId & "&channelname=" & itemtoadd.ChannelName & "&recstarttime=" & itemtoadd.EpochStart & "&recstoptime=" & itemtoadd.EpochStop & "&progname=" &
-                    itemtoadd.ProgrammeName & "&postaction=" & itemtoadd.PostRecordActionCode & "&rectype=" & itemtoadd.RecordType)
+                    "&streamid=" & itemtoadd.StreamId & "&channelname=" & convertToFriendly(itemtoadd.ChannelName) & "&recstarttime=" & itemtoadd.EpochStart & "&recstoptime=" & itemtoadd.EpochStop & "&progname=" &
+                    convertToFriendly(itemtoadd.ProgrammeName) & "&postaction=" & itemtoadd.PostRecordActionCode & "&rectype=" & itemtoadd.RecordType)
         ShowMessageBox("Item added to Recording Schedule.")
     End Sub
 
     Public Sub UpdateSchedule(itemtoupdate As recordscheduleitem)
         MakeWebCall("https://www.player-service.example/" & "stingray/php/updateschedule.php?scheduleid=" & itemtoupdate.ScheduleHash & "&recstarttime=" & itemtoupdate.EpochStart & "&recstoptime=" &
-                    itemtoupdate.EpochStop & "&progname=" & itemtoupdate.ProgrammeName & "&postaction=" & itemtoupdate.PostRecordActionCode)
+                    itemtoupdate.EpochStop & "&progname=" & convertToFriendly(itemtoupdate.ProgrammeName) & "&postaction=" & itemtoupdate.PostRecordActionCode)
     End Sub
 
     Public Function GetScheduleIndex(strHashcode As String) As Integer

@@ -13,18 +13,22 @@ Module timers
 
     Public Sub ClockTimer_Tick(sender As Object, e As EventArgs)
         Dim mainWin As MainWindow = TryCast(Application.Current.MainWindow, MainWindow)
+        ' The clock ticks several times a second so that no second is skipped; only the first
+        ' tick of each second goes on, so a due entry is started once.
+        Dim strNow As String = Now
+        If mainWin.tbLocalTime.Text = strNow Then Exit Sub
         ' "GMT Standard Time" is the Windows zone for UK time, including daylight saving, so
         ' in summer this is one hour ahead of UTC.
         Dim utcTime As DateTime = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(DateTime.UtcNow, "GMT Standard Time")
         ' Both labels take the default string form of a DateTime. The schedule checks compare
-        ' against this text, so schedule times must use the same format.
-        mainWin.tbLocalTime.Text = Now
+        ' this text as a date, because a schedule time at midnight is held without its time.
+        mainWin.tbLocalTime.Text = strNow
         mainWin.tbUKTime.Text = utcTime
 
-        ' Only the first schedule entry is checked. The start is an exact text match with the
-        ' clock label, so it fires only on a tick that shows that exact second.
+        ' Only the first schedule entry is checked. The start must match the second the clock
+        ' label shows.
         If recordingschedulestore.Instance.RecordingScheduleList.Count > 0 Then
-            If recordingschedulestore.Instance.RecordingScheduleList(0).DateTimeStart = mainWin.tbLocalTime.Text Then
+            If CDate(recordingschedulestore.Instance.RecordingScheduleList(0).DateTimeStart) = CDate(mainWin.tbLocalTime.Text) Then
                 Dim profile As userdetails = DirectCast(Application.Current, Application).userprofile
                 mainWin.StartRecording("S"c, recordingschedulestore.Instance.RecordingScheduleList(0), profile.RecordingFolder, profile.RecordingType, profile.StreamType, "SCHEDULER")
             End If
@@ -203,9 +207,8 @@ Module timers
             mainWin.StopRecording("MONITOR", 0, MainWindow.currentlyRecording.ChannelName)
         End If
         If MainWindow.currentlyRecording.RecordingType = "Scheduled" Then
-            ' The stop time uses the same exact text match against the clock label as the
-            ' scheduled start.
-            If MainWindow.currentlyRecording.StopDateTime = mainWin.tbLocalTime.Text Then
+            ' The stop time must match the clock label's second, as the scheduled start does.
+            If CDate(MainWindow.currentlyRecording.StopDateTime) = CDate(mainWin.tbLocalTime.Text) Then
                 mainWin.StopRecording("SCHEDULER", MainWindow.currentlyRecording.PostRecordActionCode, MainWindow.currentlyRecording.ChannelName)
             End If
         End If
