@@ -33,7 +33,8 @@ Public Class splashscreen
             Await profile.GetSubInfo()
         End If
 
-        If CheckChannelFiles() Then ShowChannelUpdate(Me)
+        ' Refreshing needs a connected profile, as the Refresh Channels button does.
+        If CheckChannelFiles() AndAlso profile.AlphaConnected Then ShowChannelUpdate(Me)
         Close()
     End Sub
 

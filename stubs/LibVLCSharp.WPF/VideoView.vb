@@ -42,8 +42,6 @@ Namespace LibVLCSharp.WPF
                 Return player
             End Get
             Set(value As MediaPlayer)
-                If player IsNot Nothing AndAlso player IsNot value AndAlso hwnd <> IntPtr.Zero AndAlso
-                   player.NativeReference <> IntPtr.Zero AndAlso player.Hwnd = hwnd Then player.Hwnd = IntPtr.Zero
                 player = value
                 GiveHandle()
             End Set
@@ -58,12 +56,6 @@ Namespace LibVLCSharp.WPF
         Protected Overrides Function GetVisualChild(index As Integer) As Visual
             Return host
         End Function
-
-        Protected Overrides Sub OnContentChanged(oldContent As Object, newContent As Object)
-            MyBase.OnContentChanged(oldContent, newContent)
-            CloseOverlay()
-            If IsLoaded Then OpenOverlay()
-        End Sub
 
         ''' <summary>Called by the host when its native window is created (or destroyed, with Zero).</summary>
         Friend Sub SetHandle(handle As IntPtr)

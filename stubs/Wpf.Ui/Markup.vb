@@ -8,31 +8,20 @@ Namespace Wpf.Ui.Markup
 
     Public Enum ApplicationTheme
         Dark
-        Light
     End Enum
 
     Public Class ThemesDictionary
         Inherits ResourceDictionary
 
-        Private _theme As ApplicationTheme
-
         Public Sub New()
-            Theme = ApplicationTheme.Dark
+            Me("WindowBackground") = MakeBrush(&H20)
+            Me("ControlElevationBorderBrush") = MakeBrush(&H2D)
+            Me("TextControlBackground") = MakeBrush(&H2D)
+            Me("TextControlPlaceholderForeground") = MakeBrush(&H9E)
         End Sub
 
+        ' The program asks only for the dark theme, whose brushes the constructor sets.
         Public Property Theme As ApplicationTheme
-            Get
-                Return _theme
-            End Get
-            Set(value As ApplicationTheme)
-                _theme = value
-                Dim dark = value = ApplicationTheme.Dark
-                Me("WindowBackground") = MakeBrush(If(dark, &H20, &HF3))
-                Me("ControlElevationBorderBrush") = MakeBrush(If(dark, &H2D, &HE5))
-                Me("TextControlBackground") = MakeBrush(If(dark, &H2D, &HFF))
-                Me("TextControlPlaceholderForeground") = MakeBrush(If(dark, &H9E, &H70))
-            End Set
-        End Property
 
         ' A frozen grey brush of the given shade.
         Private Shared Function MakeBrush(shade As Integer) As SolidColorBrush

@@ -55,17 +55,13 @@ Namespace Wpf.Ui.Controls
             End Set
         End Property
 
-        ' Zero or less keeps the snackbar until another one replaces it.
         Public Property Timeout As TimeSpan = TimeSpan.FromSeconds(3)
 
         Public Sub Show()
-            If _presenter Is Nothing Then Return
             _presenter.Content = Me
-            If Timeout > TimeSpan.Zero Then
-                _timer = New DispatcherTimer With {.Interval = Timeout}
-                AddHandler _timer.Tick, AddressOf OnTimeout
-                _timer.Start()
-            End If
+            _timer = New DispatcherTimer With {.Interval = Timeout}
+            AddHandler _timer.Tick, AddressOf OnTimeout
+            _timer.Start()
         End Sub
 
         Private Sub OnTimeout(sender As Object, e As EventArgs)
