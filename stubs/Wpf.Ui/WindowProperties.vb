@@ -1,6 +1,6 @@
 ' Stand-in for the WPF-UI package, written for this project; holds only what the program uses.
 ' Attached properties set on windows in XAML. The backdrop ones are only stored; Placement
-' centres a window on its owner (when one is already set) or else on the screen.
+' centres a window on the screen.
 Imports System.Windows
 
 Namespace Wpf.Ui.Controls
@@ -66,11 +66,7 @@ Namespace Wpf.Ui.Controls
         Private Shared Sub OnPlacementChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim target = TryCast(d, Window)
             If target Is Nothing OrElse CType(e.NewValue, WindowPlacementMode) <> WindowPlacementMode.Center Then Return
-            If target.Owner Is Nothing Then
-                target.WindowStartupLocation = WindowStartupLocation.CenterScreen
-            Else
-                target.WindowStartupLocation = WindowStartupLocation.CenterOwner
-            End If
+            target.WindowStartupLocation = WindowStartupLocation.CenterScreen
         End Sub
 
     End Class
