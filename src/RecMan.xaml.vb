@@ -205,8 +205,6 @@ Partial Public Class recman
         StartTime = _time.ToString("hh\:mm")
         StopTime = _time.ToString("hh\:mm")
 
-        UpdateConcatFields()
-
         If _manualrequest IsNot Nothing Then
             ManualRequest = _manualrequest
         End If
