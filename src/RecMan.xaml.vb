@@ -742,15 +742,13 @@ Partial Public Class recman
         dgEditChannels.ScrollIntoView(dgEditChannels.Items(ChanIdx))
         dpStartRecording.SelectedDate = CDate(entry.DateTimeStart)
         dpStopRecording.SelectedDate = CDate(entry.DateTimeStop)
-        ' The last eight characters are taken as "HH:mm:ss", then the seconds are dropped. For
-        ' example, "… 14:35:00" gives "14:35".
-        Dim _timeStr As String = entry.DateTimeStart.Substring(Math.Max(0, entry.DateTimeStart.Length - 8))
-        _timeStr = _timeStr.Substring(0, Math.Max(0, _timeStr.Length - 3))
+        ' The time of day is read from the entry's date as "HH:mm", so "… 14:35:00" gives "14:35"
+        ' and a date without a time (midnight) gives "00:00".
+        Dim _timeStr As String = CDate(entry.DateTimeStart).ToString("HH:mm")
 
         StartRecordingTime.Text = _timeStr
         StartTime = _timeStr
-        _timeStr = entry.DateTimeStop.Substring(Math.Max(0, entry.DateTimeStop.Length - 8))
-        _timeStr = _timeStr.Substring(0, Math.Max(0, _timeStr.Length - 3))
+        _timeStr = CDate(entry.DateTimeStop).ToString("HH:mm")
 
         StopRecordingTime.Text = _timeStr
         StopTime = _timeStr
