@@ -238,7 +238,8 @@ Public Class epg_available_store
                 Dim bytesReceived As Long = 0
 
                 Using contentStream = Await response.Content.ReadAsStreamAsync()
-                    Using fileStream = File.Create(destination)
+                    ' The file is written beside the old one and replaces it only when complete.
+                    Using fileStream = File.Create(destination & ".part")
                         Dim buffer As Byte() = New Byte(8191) {}
                         Dim bytesRead As Int32
 
@@ -254,6 +255,7 @@ Public Class epg_available_store
                 End Using
             End Using
         End Using
+        File.Move(destination & ".part", destination, True)
     End Function
 
 End Class

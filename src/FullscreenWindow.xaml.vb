@@ -147,8 +147,8 @@ Partial Public Class FullscreenWindow
     Private Sub Window_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)   'We dont want the fsv deallocated as it is only hidden the mw does the deallogictions in its closing procedure
         If blnPoppedOut = True Then
             ' Only the popped-out size is stored, so a fullscreen size never replaces the
-            ' remembered window size.
-            My.Settings.PopoutXY = CStr(Width) & "," & CStr(Height)
+            ' remembered window size. Whole pixels are stored, so no decimal comma joins the list.
+            My.Settings.PopoutXY = CStr(CInt(Width)) & "," & CStr(CInt(Height))
             My.Settings.Save()
         End If
         RemoveHandler inactivityTimer.Tick, AddressOf HideControlPanel

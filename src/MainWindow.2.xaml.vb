@@ -110,6 +110,9 @@ Partial Public Class MainWindow
 
             'Step 3 : Set any options, any AudioTrack selection should go here
             strMedia.SetMeta(MetadataType.Title, strNowPlaying)
+            ' A bookmark position is given to libVLC as the start time, as a seek made before
+            ' playback starts is ignored.
+            If intBMPos > 0 Then strMedia.AddOption(":start-time=" & intBMPos \ 1000)
 
             'Step 4 : Enable Connecting Timer - when Playing fires, timer gets disabled
             connectingTimer.IsEnabled = True

@@ -227,20 +227,17 @@ Partial Public Class recman
 
 
     ''' <summary>
-    ''' CStr uses the current culture. The first ten characters are taken as the date part, so a
-    ''' ten-character short date such as dd/MM/yyyy is assumed. btnSave parses the "date HH:mm"
-    ''' result back with CDate in the same culture.
+    ''' The date part is the current culture's short date, whatever its length. btnSave parses the
+    ''' "date HH:mm" result back with CDate in the same culture.
     ''' </summary>
     Private Sub UpdateConcatFields()
         If dpStartRecording.SelectedDate.HasValue Then
-            Dim _txtStart As String = CStr(dpStartRecording.SelectedDate.Value)
-            _txtStart = _txtStart.Substring(0, 10)
+            Dim _txtStart As String = dpStartRecording.SelectedDate.Value.ToShortDateString()
             ConcatStart = _txtStart & " " & StartTime
         End If
 
         If dpStopRecording.SelectedDate.HasValue Then
-            Dim _txtStop As String = CStr(dpStopRecording.SelectedDate.Value)
-            _txtStop = _txtStop.Substring(0, 10)
+            Dim _txtStop As String = dpStopRecording.SelectedDate.Value.ToShortDateString()
             ConcatStop = _txtStop & " " & StopTime
         End If
     End Sub
@@ -288,7 +285,8 @@ Partial Public Class recman
     ''' the lengths fill in row by row. Re-enabling Refresh marks the end of the scan.
     ''' </summary>
     Private Async Sub LoadDurationsAsync()
-        For Each file In Files
+        ' A copy is walked, so LoadFiles may clear the list while durations are still loading.
+        For Each file In Files.ToList()
             ' The path is copied into a local so the lambda does not capture the loop variable.
             Dim FILE_PATH_LOCAL = file.FullPath
             Dim durationText As String = Await Task.Run(Function() GetDuration(FILE_PATH_LOCAL))
@@ -561,7 +559,7 @@ Partial Public Class recman
                 End If
             Case "EDIT"
                 ' The hash saved by EditEntry ties the new entry to the one being replaced. It is
-                ' cleared right away so it cannot be used twice.
+                ' cleared right away so it cannot be used twice, and restored if validation fails.
                 Dim _tmpEntry As recordscheduleitem = generic.CreateScheduleToValidate(profile.Username, ConcatStart, ConcatStop, dgEditChannels.SelectedItem.ChannelName, generic.ConvertPostRecord(SelectedPostRecord, "ToNumber"), tbProgrammeName.Text, dgEditChannels.SelectedItem.StreamID)
                 _tmpEntry.ScheduleHash = strTempHash
                 strTempHash = ""
@@ -589,6 +587,7 @@ Partial Public Class recman
                     generic.UpdateSchedule(_tmpEntry)
                     CleanupAdd()
                 Else
+                    strTempHash = TempSchedule.ScheduleHash
                     recordingschedulestore.Instance.RecordingScheduleList.Add(TempSchedule)
                     recordingschedulestore.Instance.SortAndSetLabel(profile.RecordingFolder)
                 End If

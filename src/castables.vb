@@ -14,8 +14,9 @@ Public Class castables
     End Sub
 
     Private Sub RendererDiscoverer_ItemAdded(sender As Object, e As [Shared].RendererDiscovererItemAddedEventArgs)
-        ' Devices found while the cast list is open are dropped, not queued.
-        If Not MainWindow.blnCastlistOpen Then _rendererItems.Add(e.RendererItem)
+        ' Devices found while the cast list is open are dropped, not queued. The event comes on
+        ' a libVLC thread, so the bound list is changed on the UI thread.
+        If Not MainWindow.blnCastlistOpen Then Application.Current.Dispatcher.BeginInvoke(Sub() _rendererItems.Add(e.RendererItem))
     End Sub
 
     ' Returns the rendererItems not as collection but string list of items. Strings are "Name".

@@ -577,7 +577,7 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         DialogResult = True
     End Sub
     Private Sub dgWatchlist_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles dgWatchlist.MouseDoubleClick
-        GotoWatchlistItem(bytOpMode)
+        If dgWatchlist.SelectedItem IsNot Nothing Then GotoWatchlistItem(bytOpMode)
     End Sub
     Private Sub btnChangePIN_Click(sender As Object, e As RoutedEventArgs) Handles btnChangePIN.Click
         'Routine to change the user PIN:

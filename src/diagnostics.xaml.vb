@@ -126,14 +126,25 @@ Public Class diagnostics
         u.GetSubInfo()
         ServerStatusList.Add(New ServerStatus With {.ServerName = "Alpha", .sm = ConvertBooleanStatus(u.AlphaConnected)})
         strResponse = Await generic.GetData(mw.strGalvitecURL & "stingray/php/webcheck.php?key=YOUR_WEBCHECK_KEY")
-        ServerStatusList.Add(New ServerStatus With {.ServerName = "Galvitec Player", .sm = ConvertBooleanStatus(strResponse)})
+        ' No reply, or one that is not a boolean, counts as not connected.
+        Dim blnWebUp As Boolean
+        Try
+            blnWebUp = CBool(strResponse)
+        Catch ex As InvalidCastException
+        End Try
+        ServerStatusList.Add(New ServerStatus With {.ServerName = "Galvitec Player", .sm = ConvertBooleanStatus(blnWebUp)})
     End Sub
 
     Public Function returnPingTime(strHostname As String) As String
-        Dim x As New Ping
         ' Send blocks the UI thread until the reply or timeout arrives. RoundtripTime is 0 when
-        ' the ping does not succeed.
-        Return x.Send(strHostname).RoundtripTime & " MS"
+        ' the ping does not succeed, and a host that cannot be reached at all also gives 0.
+        Using x As New Ping
+            Try
+                Return x.Send(strHostname).RoundtripTime & " MS"
+            Catch ex As PingException
+                Return "0 MS"
+            End Try
+        End Using
     End Function
 
     Private Sub PingServers()

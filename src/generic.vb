@@ -587,6 +587,12 @@ Module generic
         strReturnFileName = strReturnFileName.Replace("'", "")
         strReturnFileName = strReturnFileName.Replace(",", " ")
         strReturnFileName = strReturnFileName.Replace("/", "_")
+        strReturnFileName = strReturnFileName.Replace("\", "_")
+        strReturnFileName = strReturnFileName.Replace("?", "")
+        strReturnFileName = strReturnFileName.Replace("*", "")
+        strReturnFileName = strReturnFileName.Replace("""", "")
+        strReturnFileName = strReturnFileName.Replace("<", "")
+        strReturnFileName = strReturnFileName.Replace(">", "")
         Return strReturnFileName
 
     End Function
@@ -834,7 +840,8 @@ Module generic
                 Dim readBytes As Long = 0
 
                 Using contentStream = Await response.Content.ReadAsStreamAsync()
-                    Using fileStream = File.Create(destination)
+                    ' The file is written beside the old one and replaces it only when complete.
+                    Using fileStream = File.Create(destination & ".part")
                         Dim buffer(8191) As Byte
                         Dim bytesRead As Integer
                         Do
@@ -847,6 +854,7 @@ Module generic
                 End Using
             End Using
         End Using
+        File.Move(destination & ".part", destination, True)
     End Function
 
     Public Async Function ShowMessageBoxYesNoAsync(strMessage As String) As Task(Of Boolean)

@@ -135,9 +135,8 @@ Module mediabuttons
                 If mainWin.Player.IsPlaying Then
                     Dim rendererIndex As Integer
                     Dim rendererName As String
-                    ' With more than one device the user picks, and -1 means cancelled.
-                    ' Otherwise entry 0 is used directly, so the list must hold at least one
-                    ' device.
+                    ' With more than one device the user picks, and -1 means cancelled. With
+                    ' none the user is told so; otherwise entry 0 is used directly.
                     If mainWin.castables._rendererItems.count > 1 Then
                         rendererIndex = mainWin.OpenCastListScreen(True, mainWin.castables)
                         If rendererIndex > -1 Then
@@ -146,6 +145,8 @@ Module mediabuttons
                         Else
                             generic.ShowMessageBox("Casting cancelled")
                         End If
+                    ElseIf mainWin.castables._rendererItems.count = 0 Then
+                        generic.ShowMessageBox(mainWin.castables.ReturnDevicesAsString())
                     Else
                         rendererName = mainWin.castables._rendererItems(0).name
                         CastAway(mainWin.castables._rendererItems(0), rendererName)
@@ -165,7 +166,7 @@ Module mediabuttons
         MainWindow.CastingFlashState = False
         mainWin.castingTimer.Start()
         ' Reports the username and device name for each cast.
-        generic.MakeWebCall("https://www.player-site.example/" & "stingray/php/addcastlog.php?username=" & profile.Username & "&device=" & strDevName)
+        generic.MakeWebCall("https://www.player-site.example/" & "stingray/php/addcastlog.php?username=" & Uri.EscapeDataString(profile.Username) & "&device=" & Uri.EscapeDataString(strDevName))
     End Sub
 
 End Module

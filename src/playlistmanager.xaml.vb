@@ -129,7 +129,8 @@ Public Class playlistmanager
         End If
     End Sub
     Private Sub RemoveFromPlaylistModel(selecteditems, playlistinstance)
-        For Each item In selecteditems
+        ' A copy is walked, because each removal also leaves the grid's selected items.
+        For Each item In CType(selecteditems, IList).Cast(Of Object).ToList
             playlistinstance.PlaylistList.RemoveAt(mw.returnPlaylistIndex(playlistinstance.PlaylistList, item.SeriesOrMovieId, item.PlaylistType))
         Next
     End Sub

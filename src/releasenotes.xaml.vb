@@ -26,14 +26,18 @@ Public Class releasenotes
     End Sub
 
     ''' <summary>
-    ''' Finishes after the constructor returns; the list stays empty until the download completes.
+    ''' Finishes after the constructor returns; the list stays empty until the download completes,
+    ''' and for good if it fails or an entry's version cannot be read.
     ''' </summary>
     Private Async Sub LoadChangelog()
-        Dim i = Await GetVersionHistory(mw.strAppVersion)
-        LogEntries.Clear()
-        For Each entry In i
-            LogEntries.Add(entry)
-        Next
+        Try
+            Dim i = Await GetVersionHistory(mw.strAppVersion)
+            LogEntries.Clear()
+            For Each entry In i
+                LogEntries.Add(entry)
+            Next
+        Catch ex As Exception
+        End Try
     End Sub
 
     Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs) Handles btnClose.Click

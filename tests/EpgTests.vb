@@ -101,6 +101,28 @@ Public Class EpgTests
     End Sub
 
     <Fact>
+    Public Async Function ADownloadThatBreaksOffKeepsTheOldGuide() As Task
+        Dim path As String = WriteGuide("alpha.xml", Programme("one", DateTimeOffset.UtcNow, DateTimeOffset.UtcNow.AddHours(1), "Old", ""))
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server = Task.Run(Sub()
+                                  Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                                      Dim request(4095) As Byte
+                                      stream.Read(request, 0, request.Length)
+                                      Dim reply = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 100000" & vbCrLf & vbCrLf & "<tv>")
+                                      stream.Write(reply, 0, reply.Length)
+                                  End Using
+                              End Sub)
+        Dim url As String = $"http://localhost:{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}/"
+
+        Await Assert.ThrowsAnyAsync(Of Exception)(Function() epg_available_store.Instance.DownloadFileAsync(url, path))
+
+        Await server
+        listener.Stop()
+        Assert.Contains("<title>Old</title>", File.ReadAllText(path))
+    End Function
+
+    <Fact>
     Public Sub AvailabilityAndFileNameComeFromTheLoadedEpgList()
         epg_available_store.Instance.EPGAvailableList = New ObjectModel.ObservableCollection(Of epg_available) From {
             New epg_available With {.identifier = "int_alpha", .target_filename = "alpha_database.xml", .CanBeUsed = True},

@@ -14,6 +14,7 @@ Public Class RecordingTests
         Assert.Matches("^\[Stingray\] \d{4}-\d{2}-\d{2} \d{2}-\d{2}-\d{2} - BBC One \(News\)\.ts$", withName)
         Assert.EndsWith(" - BBC One.mp4", withoutName)
         Assert.EndsWith(" - UK BBCOne (News  Sport_Weathers).ts", awkward)
+        Assert.EndsWith(" - Sky_News (Who Live Special).ts", generic.GetRecordingFilename("Sky\News", "Who? <Live> *""Special""*", "ts"))
     End Sub
 
     <Fact>
