@@ -121,6 +121,7 @@ Partial Public Class MainWindow
 
             'Step 5 : Play direct to the buffer
             Player.Play(strMedia)
+            strMedia.Dispose()
 
             'Step 6 : Start the Connecting Animation
             Me.OverlayPopup.IsOpen = True

@@ -248,6 +248,7 @@ Partial Public Class MainWindow
         generic.AnotherScreenOpen = True
         blnResponse = scrCastList.ShowDialog()
         OverlayPopup.IsOpen = blnThisReturn
+        generic.AnotherScreenOpen = False
         ' The return value is the chosen device number, -1 if selection was cancelled, or 0 when
         ' the list was only shown for viewing.
         If blnPromptToSelect Then    ' User has selected a Cast device to use for casting
@@ -258,7 +259,6 @@ Partial Public Class MainWindow
             End If
         Else
             scrCastList = Nothing
-            generic.AnotherScreenOpen = False
             Return 0
         End If
     End Function
@@ -482,6 +482,7 @@ Partial Public Class MainWindow
             .RecorderPreviousTime = "0"
         End With
         Recorder.Play(Recording_media)
+        Recording_media.Dispose()
         ' recordingTimer.IsEnabled is used throughout this class as the "currently recording"
         ' flag.
         recordingTimer.IsEnabled = True : recordingTimer.Start()    ' Just how often we update the UI, no other purpose

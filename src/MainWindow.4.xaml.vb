@@ -184,7 +184,9 @@ Partial Public Class MainWindow
 
         ' The string must be an absolute path or URI, because the Uri constructor throws on a
         ' relative string.
-        Player.Play(New LibVLCSharp.Shared.Media(libVLC, New Uri(strFullFileName)))
+        Using recordingMedia As New LibVLCSharp.Shared.Media(libVLC, New Uri(strFullFileName))
+            Player.Play(recordingMedia)
+        End Using
         ' The button shows the pause image because playback has just started.
         btnPlayPause.Source = New BitmapImage(pauseimage)
         blnPlayingRecording = True

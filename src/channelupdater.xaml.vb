@@ -26,6 +26,7 @@ Public Class channelupdater
 
     Public Sub New(ByVal profile As userdetails)
         InitializeComponent()
+        Me.profile = profile
         DataContext = Me
 
         pbProgressBar.Value = 0
@@ -121,15 +122,17 @@ Public Class channelupdater
 
             pbProgressBar.Value = 3
 
-            ' The recorded time is the live TV category file's write time.
+            ' The recorded time is the live TV category file's write time, kept as it was when
+            ' no file was written.
             Dim fileTimer As FileInfo = New FileInfo(MainWindow.strTmpPath + "1-cat")
-            profile.ChannelFileDate = fileTimer.LastWriteTime
+            If fileTimer.Exists Then profile.ChannelFileDate = fileTimer.LastWriteTime
 
             Me.Cursor = Cursors.Arrow
             Me.Close()
 
         Catch ex As Exception
             'unable to get category list - give up, can't update
+            Me.Cursor = Cursors.Arrow
             generic.ShowMessageBox("Unable to connect to the server, check your internet and try again or seek advice on the support channel")
         End Try
 

@@ -134,6 +134,8 @@ Public Class epg_search
                      Application.Current.Dispatcher.Invoke(
                         Sub()
                             LoadingOverlay.Visibility = Visibility.Collapsed
+                            ' An earlier search still running is replaced, not mixed in.
+                            SearchResults.Clear()
                             ' Results from all guide files are merged into one list ordered by
                             ' start time.
                             For Each programme In lstResults.OrderBy(Function(x) x.StartEpoch)

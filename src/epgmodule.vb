@@ -131,8 +131,8 @@ Module epgmodule
             Return New ObservableCollection(Of epg_programme)(lst)
 
         Catch ex As Exception
-            ' return whatever was gathered
-            Return programmes
+            ' return whatever was gathered, in start order
+            Return New ObservableCollection(Of epg_programme)(programmes.OrderBy(Function(p) p.StartEpoch))
         End Try
     End Function
 

@@ -255,8 +255,7 @@ Module generic
             If x.auto_subscribe Then
                 x.subscribed = True
                 intSubscribedCount += 1
-            End If
-            If Not (epg_subscribed_store.Instance.SubscribedList.FirstOrDefault(Function(c) c.identifier = x.identifier)) Is Nothing Then
+            ElseIf Not (epg_subscribed_store.Instance.SubscribedList.FirstOrDefault(Function(c) c.identifier = x.identifier)) Is Nothing Then
                 x.subscribed = True
                 intSubscribedCount += 1
             Else
@@ -360,11 +359,11 @@ Module generic
         AnotherScreenOpen = True
         Dim blnReturn As Boolean = x.ShowDialog()
         main.OverlayPopup.IsOpen = wasOpen
+        AnotherScreenOpen = False
 
         If blnReturn Then
             Dim tmpPIN = x.strEnteredPIN
             x = Nothing
-            AnotherScreenOpen = False
             If tmpPIN = MainWindow.strUserPIN Then
                 MainWindow.blnPINEntered = True
                 Return True
@@ -778,7 +777,7 @@ Module generic
         Dim blnTestMode = False
         Dim strTestMode = blnTestMode.ToString.ToLower()
         If bytConfigType = 0 Then
-            strAllConfigUserData = Await GetData("https://www.player-service.example/" & "stingray/php/getallconfiguserdata.php?fgtype=" & bytConfigType & "&testmode=" & strTestMode &
+            strAllConfigUserData = Await GetData("https://www.player-service.example/" & "stingray/php/getallconfiguserdata.php?cfgtype=" & bytConfigType & "&testmode=" & strTestMode &
                 "&appver=" & convertToFriendly(MainWindow.strAppVersion))
         Else
             strAllConfigUserData = Await GetData("https://www.player-service.example/" & "stingray/php/getallconfiguserdata.php?username=" & profile.username & "&cfgtype=" & bytConfigType & "&testmode=" & strTestMode &
@@ -796,6 +795,8 @@ Module generic
     Public Async Function GetSeriesSpecificData(strSeriesId As String) As Task(Of ShowData)
 
         Dim strSeriesData = Await GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.username & "&password=" & profile.password & "&action=get_series_info&series_id=" & strSeriesId)
+        ' A failed request gives no data, and the series explorer then opens with no seasons.
+        If strSeriesData Is Nothing Then Return Nothing
         Dim ourShow = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ShowData)(strSeriesData)
         Return ourShow
 

@@ -137,6 +137,8 @@ Public Class multiview
         RemoveHandler System.Windows.Interop.ComponentDispatcher.ThreadPreprocessMessage, AddressOf OnThreadMessage
         playerLHS.Stop()
         playerRHS.Stop()
+        playerLHS.Dispose()
+        playerRHS.Dispose()
         playerLHS = Nothing
         playerRHS = Nothing
     End Sub
@@ -167,6 +169,7 @@ Public Class multiview
             Dim _aURL As String = GeneratePlayUrl(mw.strAlphaURL, 1, _selectedChannel.StreamID, profile.StreamType, "")
             Dim _media As New Media(mw.LibVLC, New Uri(_aURL))
             targetPlayer.Play(_media)
+            _media.Dispose()
             sourceGrid.Visibility = Visibility.Collapsed
 
             ' The first channel started in this window gets the sound, whichever side it is on.

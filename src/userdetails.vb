@@ -412,7 +412,7 @@ Public Class userdetails
     Public Async Sub GetActiveConnections(blnPause As Boolean)
         'just updates the connect info after pause time
 
-        If blnPause Then Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
+        If blnPause Then Await Task.Delay(TimeSpan.FromSeconds(1))
 
         ' The count is refreshed only after GetSubInfo has succeeded, because AlphaConnected is
         ' true only then.
