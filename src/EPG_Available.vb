@@ -125,8 +125,8 @@ Public Class epg_available_store
     Public Function CheckEPGFile(strFile As String) As ReturnFileData
         Dim rRet As New ReturnFileData
         Dim lastWrite As String = Nothing
-        If File.Exists(MainWindow.strTmpPath & strFile) Then
-            Dim fileInfo As New IO.FileInfo(MainWindow.strTmpPath & strFile)
+        If File.Exists(MainWindow.strDataPath & strFile) Then
+            Dim fileInfo As New IO.FileInfo(MainWindow.strDataPath & strFile)
             lastWrite = fileInfo.LastWriteTime
             rRet.Filedate = lastWrite
         Else
@@ -217,7 +217,7 @@ Public Class epg_available_store
 
             AddLog("Downloading " & entry.description)
             entry.state = "Downloading"
-            Await DownloadFileAsync(downloadinfo.URLToHit, MainWindow.strTmpPath & downloadinfo.SaveFilename)
+            Await DownloadFileAsync(downloadinfo.URLToHit, MainWindow.strDataPath & downloadinfo.SaveFilename)
             AddLog("Finished Downloading " & entry.description)
             entry.state = "Available"
             entry.CanBeUsed = True

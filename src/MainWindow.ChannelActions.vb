@@ -106,13 +106,13 @@ Partial Public Class MainWindow
             End If
 
             'Step 2 : Build the Media Object
-            Dim strMedia As New LibVLCSharp.Shared.Media(libVLC, New Uri(strPlayUrl))
+            Dim objMedia As New LibVLCSharp.Shared.Media(libVLC, New Uri(strPlayUrl))
 
             'Step 3 : Set any options, any AudioTrack selection should go here
-            strMedia.SetMeta(MetadataType.Title, strNowPlaying)
+            objMedia.SetMeta(MetadataType.Title, strNowPlaying)
             ' A bookmark position is given to libVLC as the start time, as a seek made before
             ' playback starts is ignored.
-            If intBMPos > 0 Then strMedia.AddOption(":start-time=" & intBMPos \ 1000)
+            If intBMPos > 0 Then objMedia.AddOption(":start-time=" & intBMPos \ 1000)
 
             'Step 4 : Enable Connecting Timer - when Playing fires, timer gets disabled
             connectingTimer.IsEnabled = True
@@ -120,8 +120,8 @@ Partial Public Class MainWindow
             connectingTimer.Start()
 
             'Step 5 : Play direct to the buffer
-            Player.Play(strMedia)
-            strMedia.Dispose()
+            Player.Play(objMedia)
+            objMedia.Dispose()
 
             'Step 6 : Start the Connecting Animation
             Me.OverlayPopup.IsOpen = True
@@ -506,11 +506,11 @@ Partial Public Class MainWindow
             Channels(generic.GetChannelIndex(strStreamId)).IsFavourite = False
 
             ' Update the FavouritesList to reflect deletion
-            Dim strIndexToRemove As favourites = FavouritesStore.Instance.FaveList.FirstOrDefault(Function(f) f.optionId = strStreamId)
-            If strIndexToRemove IsNot Nothing Then
+            Dim objFaveToRemove As favourites = FavouritesStore.Instance.FaveList.FirstOrDefault(Function(f) f.optionId = strStreamId)
+            If objFaveToRemove IsNot Nothing Then
                 ' Only the first entry with this id is removed, matching on optionId alone. An id
                 ' not in the list is ignored.
-                FavouritesStore.Instance.FaveList.Remove(strIndexToRemove)
+                FavouritesStore.Instance.FaveList.Remove(objFaveToRemove)
             End If
 
             generic.MakeWebCall(strGalvitecURL & "stingray/php/deluserdata.php?username=" & profile.Username & "&id=" & strStreamId & "&type=F")
@@ -556,12 +556,12 @@ Partial Public Class MainWindow
 
             If bytOpMode = 2 Then
                 ' Mark the tvshow as on the watchlist
-                Dim strShow = TvShows.FirstOrDefault(Function(m) (m.SeriesID = strSeriesOrMovieId))
-                If strShow IsNot Nothing Then strShow.OnWatchlist = True
+                Dim objShow = TvShows.FirstOrDefault(Function(m) (m.SeriesID = strSeriesOrMovieId))
+                If objShow IsNot Nothing Then objShow.OnWatchlist = True
             Else
                 ' Mark the movie as on the watchlist
-                Dim strFilm = Movies.FirstOrDefault(Function(m) (m.MovieId = strSeriesOrMovieId))
-                If strFilm IsNot Nothing Then strFilm.OnWatchlist = True
+                Dim objMovie = Movies.FirstOrDefault(Function(m) (m.MovieId = strSeriesOrMovieId))
+                If objMovie IsNot Nothing Then objMovie.OnWatchlist = True
             End If
 
             'Show the snackbar
@@ -580,12 +580,12 @@ Partial Public Class MainWindow
 
             If bytOpMode = 2 Then
                 ' Mark the tvshow as not on the watchlist
-                Dim strShow = TvShows.FirstOrDefault(Function(m) (m.SeriesID = strSeriesOrMovieId))
-                If strShow IsNot Nothing Then strShow.OnWatchlist = False
+                Dim objShow = TvShows.FirstOrDefault(Function(m) (m.SeriesID = strSeriesOrMovieId))
+                If objShow IsNot Nothing Then objShow.OnWatchlist = False
             Else
                 ' Mark the movie as not on the watchlist
-                Dim strFilm = Movies.FirstOrDefault(Function(m) (m.MovieId = strSeriesOrMovieId))
-                If strFilm IsNot Nothing Then strFilm.OnWatchlist = False
+                Dim objMovie = Movies.FirstOrDefault(Function(m) (m.MovieId = strSeriesOrMovieId))
+                If objMovie IsNot Nothing Then objMovie.OnWatchlist = False
             End If
 
             'Show the snackbar

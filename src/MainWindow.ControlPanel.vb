@@ -238,16 +238,16 @@ Partial Public Class MainWindow
         OpenCastListScreen(False, Me.castables)
     End Sub
 
-    Public Function OpenCastListScreen(blnPromptToSelect, lstCastDevices) As Integer
+    Public Function OpenCastListScreen(blnPromptToSelect, objCastables) As Integer
         ' The overlay's open state is saved so it can be restored after the modal dialog closes.
-        Dim scrCastList As castdevicelist, blnResponse As Boolean, blnThisReturn As Boolean = OverlayPopup.IsOpen
+        Dim scrCastList As castdevicelist, blnResponse As Boolean, wasOpen As Boolean = OverlayPopup.IsOpen
         OverlayPopup.IsOpen = False
-        scrCastList = New castdevicelist(blnPromptToSelect, lstCastDevices)
+        scrCastList = New castdevicelist(blnPromptToSelect, objCastables)
         ' The dispatcher is flushed so the overlay is actually hidden before ShowDialog blocks.
         FlushDispatcher()
         generic.AnotherScreenOpen = True
         blnResponse = scrCastList.ShowDialog()
-        OverlayPopup.IsOpen = blnThisReturn
+        OverlayPopup.IsOpen = wasOpen
         generic.AnotherScreenOpen = False
         ' The return value is the chosen device number, -1 if selection was cancelled, or 0 when
         ' the list was only shown for viewing.
@@ -297,7 +297,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub btnFastForward_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles btnFastForward.MouseLeftButtonUp
-        mediabuttons.FastFowardPressed()
+        mediabuttons.FastForwardPressed()
     End Sub
 
     Private Sub btnBookmarkPosition_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles btnBookmarkPosition.MouseLeftButtonUp
@@ -319,7 +319,7 @@ Partial Public Class MainWindow
     Private Sub btnAspectRatio_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles btnAspectRatio.MouseLeftButtonUp
         If playingTimer.IsEnabled AndAlso Not blnPlayingRecording Then
             Dim scrPlayerSettings As New playersettings(bytOperatingMode, Player, profile)
-            Dim blnThisReturn As Boolean = OverlayPopup.IsOpen
+            Dim wasOpen As Boolean = OverlayPopup.IsOpen
             OverlayPopup.IsOpen = False
             If fullscreenWindow IsNot Nothing Then
                 ' The fullscreen overlay is hidden and its inactivity timer stopped while the
@@ -334,7 +334,7 @@ Partial Public Class MainWindow
             generic.AnotherScreenOpen = True
             scrPlayerSettings.ShowDialog()
             generic.AnotherScreenOpen = False
-            OverlayPopup.IsOpen = blnThisReturn
+            OverlayPopup.IsOpen = wasOpen
             If fullscreenWindow IsNot Nothing Then
                 fullscreenWindow.pop.IsOpen = True
                 fullscreenWindow.inactivityTimer.Start()
@@ -347,13 +347,13 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub imgPlaylist_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles imgPlaylist.MouseLeftButtonUp
-        Dim scrPlaylist As playlistmanager, blnRet As Boolean, blnThisReturn As Boolean = OverlayPopup.IsOpen, strPlayURL As String
+        Dim scrPlaylist As playlistmanager, blnRet As Boolean, wasOpen As Boolean = OverlayPopup.IsOpen, strPlayURL As String
         OverlayPopup.IsOpen = False
         FlushDispatcher()
         generic.AnotherScreenOpen = True
         scrPlaylist = New playlistmanager(playliststore.Instance, bytOperatingMode)
         blnRet = scrPlaylist.ShowDialog()
-        OverlayPopup.IsOpen = blnThisReturn
+        OverlayPopup.IsOpen = wasOpen
         ' Items picked from the playlist are played only in series and VOD modes.
         If blnRet Then
             intPlaylistId = scrPlaylist.selectedplaylistitem.PlaylistPlayId
@@ -384,12 +384,12 @@ Partial Public Class MainWindow
         dgCategory.UnselectAll()
         dgChannels.UnselectAll()
         Dim scrSearch As New search(bytOperatingMode, dgChannels, blnHiddenCheckboxState, blnLockedCheckboxState)
-        Dim blnThisReturn As Boolean = OverlayPopup.IsOpen
+        Dim wasOpen As Boolean = OverlayPopup.IsOpen
         OverlayPopup.IsOpen = False
         FlushDispatcher()
         generic.AnotherScreenOpen = True
         scrSearch.ShowDialog()
-        OverlayPopup.IsOpen = blnThisReturn
+        OverlayPopup.IsOpen = wasOpen
         generic.AnotherScreenOpen = False
     End Sub
 
@@ -397,19 +397,19 @@ Partial Public Class MainWindow
         ShowRecMan("LOAD", Nothing)
     End Sub
 
-    Public Sub ShowOrHowHiddenUNA(blnShow As Boolean)
+    Public Sub ShowOrHideHiddenUNA(blnShow As Boolean)
         ' Hidden rather than Collapsed keeps the icon's layout space reserved.
         If blnShow Then imgHidden.Visibility = Visibility.Visible Else imgHidden.Visibility = Visibility.Hidden
     End Sub
 
     Friend Sub ShowRecMan(strActionMode As String, manualrequest As addmanualrequest)
         scrRecMan = New recman(currentlyRecording, recordingschedulestore.Instance, profile, strActionMode, manualrequest, Nothing)
-        Dim blnThisReturn As Boolean = OverlayPopup.IsOpen
+        Dim wasOpen As Boolean = OverlayPopup.IsOpen
         OverlayPopup.IsOpen = False
         FlushDispatcher()
         generic.AnotherScreenOpen = True
         scrRecMan.ShowDialog()
-        OverlayPopup.IsOpen = blnThisReturn
+        OverlayPopup.IsOpen = wasOpen
         scrRecMan = Nothing
         generic.AnotherScreenOpen = False
     End Sub
@@ -511,7 +511,7 @@ Partial Public Class MainWindow
         showSnackbar("Recorder", "Stopped Recording " & strChannelName)
         recordingTimer.IsEnabled = False : recordingTimer.Stop()
         recordingMonitorTimer.IsEnabled = False : recordingMonitorTimer.Stop()
-        If Not String.IsNullOrEmpty(profile.RecordingFolder) Then generic.IsRecordings(profile.RecordingFolder) ' check if we should show/hide UNA icon now in case this is the last recording on the list
+        If Not String.IsNullOrEmpty(profile.RecordingFolder) Then generic.SetRecordingsUNAIcon(profile.RecordingFolder) ' check if we should show/hide UNA icon now in case this is the last recording on the list
         currentlyRecording.ClearAll()
         btnRecordStartStop.Background = Brushes.Transparent
         If scrRecMan IsNot Nothing Then
@@ -569,21 +569,21 @@ Partial Public Class MainWindow
     Friend Sub RecordWithoutPlaying(selectedchannel As channel)
         ' Without an EPG id the programme name stays Nothing. Instant recordings also carry empty
         ' start and stop times.
-        Dim objtonow = Nothing
+        Dim objNowProgramme = Nothing
         If selectedchannel.EpgId IsNot Nothing Then
-            objtonow = generic.GetNowNext(selectedchannel.EpgId, selectedchannel.EpgType, True, Nothing)
+            objNowProgramme = generic.GetNowNext(selectedchannel.EpgId, selectedchannel.EpgType, True, Nothing)
         End If
-        Dim ItemToRecord As New recordscheduleitem With {.ChannelName = selectedchannel.ChannelName, .PostRecordActionCode = 0, .PostRecordActionString = "Nothing", .ProgrammeName = objtonow, .StreamId = selectedchannel.StreamID, .DateTimeStart = "", .DateTimeStop = ""}
+        Dim ItemToRecord As New recordscheduleitem With {.ChannelName = selectedchannel.ChannelName, .PostRecordActionCode = 0, .PostRecordActionString = "Nothing", .ProgrammeName = objNowProgramme, .StreamId = selectedchannel.StreamID, .DateTimeStart = "", .DateTimeStop = ""}
         StartRecording("I"c, ItemToRecord, profile.RecordingFolder, profile.RecordingType, profile.StreamType, "RWOP")
     End Sub
 
     Private Sub bdgAlerts_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles bdgAlerts.MouseLeftButtonUp
-        Dim blnThisReturn As Boolean = OverlayPopup.IsOpen, scrweb As New alertviewer(alertstore.Instance)
+        Dim wasOpen As Boolean = OverlayPopup.IsOpen, scrAlertViewer As New alertviewer(alertstore.Instance)
         OverlayPopup.IsOpen = False
         FlushDispatcher()
         generic.AnotherScreenOpen = True
-        scrweb.ShowDialog()
-        OverlayPopup.IsOpen = blnThisReturn
+        scrAlertViewer.ShowDialog()
+        OverlayPopup.IsOpen = wasOpen
         generic.AnotherScreenOpen = False
         alertstore.Instance.RefreshUNAIcon()
     End Sub

@@ -12,7 +12,7 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' The program's own folder for channel and EPG files, ending in a separator.
     ''' </summary>
-    Public Shared strTmpPath As String
+    Public Shared strDataPath As String
     Public Shared strAllConfigAndUserData As String
     Public Shared strUserPIN As String
     Public Shared blnCastlistOpen As Boolean
@@ -46,8 +46,8 @@ Partial Public Class MainWindow
         soundimage = New Uri("pack://application:,,,/Resources/MediaControls/Sound.png")
         muteimage = New Uri("pack://application:,,,/Resources/MediaControls/Mute.png")
 
-        strTmpPath = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Stingray") & IO.Path.DirectorySeparatorChar
-        IO.Directory.CreateDirectory(strTmpPath)
+        strDataPath = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Stingray") & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(strDataPath)
         strAppVersion = Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString()
 
         SetupVLC()

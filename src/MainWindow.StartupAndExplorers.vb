@@ -20,7 +20,7 @@ Partial Public Class MainWindow
         sf.ShowDialog()
         UpdateUpdater(AppContext.BaseDirectory, strLatestVersion)
 
-        If castables._rendererItems.count > 0 Then
+        If castables.RendererItems.count > 0 Then
             imgCast.Visibility = Visibility.Visible
             btnCastingStartStop.Visibility = Visibility.Visible
         Else
@@ -39,7 +39,7 @@ Partial Public Class MainWindow
 
         recordingschedulestore.Instance.SortAndSetLabel(profile.RecordingFolder)
 
-        If Not String.IsNullOrEmpty(profile.RecordingFolder) Then IsRecordings(profile.RecordingFolder)
+        If Not String.IsNullOrEmpty(profile.RecordingFolder) Then SetRecordingsUNAIcon(profile.RecordingFolder)
 
         alertstore.Instance.RefreshUNAIcon()
 
@@ -65,9 +65,9 @@ Partial Public Class MainWindow
 
         Try
 
-            Dim SConfigFile = JArray.Parse(strConfig)
+            Dim configItems = JArray.Parse(strConfig)
 
-            For Each token In SConfigFile
+            For Each token In configItems
 
                 Select Case CStr(token.SelectToken("configitem"))
 
@@ -102,7 +102,7 @@ Partial Public Class MainWindow
     Public Async Sub ShowSeriesExplorer(ByVal selectedTVShow As tvshow)
 
         ' Save the popup state before hiding it, so it can be restored after the dialog closes.
-        Dim backupData As Boolean = OverlayPopup.IsOpen
+        Dim wasOpen As Boolean = OverlayPopup.IsOpen
 
         If selectedTVShow IsNot Nothing Then
 
@@ -121,7 +121,7 @@ Partial Public Class MainWindow
 
             AnotherScreenOpen = False
 
-            OverlayPopup.IsOpen = backupData
+            OverlayPopup.IsOpen = wasOpen
 
             If dialogueResult Then
 
@@ -192,7 +192,7 @@ Partial Public Class MainWindow
                 ' Movie window - Pass movie data and if on file (playlist)
                 Dim [ME] As New movieexplorer(selectedMovie, isOnFile)
 
-                Dim backupData As Boolean = OverlayPopup.IsOpen
+                Dim wasOpen As Boolean = OverlayPopup.IsOpen
 
                 OverlayPopup.IsOpen = False
 
@@ -202,7 +202,7 @@ Partial Public Class MainWindow
                 Dim dialogueResult As Boolean = [ME].ShowDialog
                 ' Unlike the series path, AnotherScreenOpen stays True until playback has been
                 ' started.
-                OverlayPopup.IsOpen = backupData
+                OverlayPopup.IsOpen = wasOpen
 
                 If dialogueResult Then
 

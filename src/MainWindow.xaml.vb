@@ -412,10 +412,10 @@ Partial Public Class MainWindow
         Try
 
             'Read the serialised categories
-            Dim strHashGroup As String = System.IO.File.ReadAllText(strTmpPath & bytMode.ToString & "-cat")
+            Dim strJson As String = System.IO.File.ReadAllText(strDataPath & bytMode.ToString & "-cat")
 
             'DeSerialise it back into categories
-            Categories = JsonConvert.DeserializeObject(Of List(Of Category))(strHashGroup)
+            Categories = JsonConvert.DeserializeObject(Of List(Of Category))(strJson)
 
             'Filter the hidden categories here
             Select Case bytMode
@@ -469,18 +469,18 @@ Partial Public Class MainWindow
                     End If
 
                     'Repeat the process for channels
-                    strHashGroup = System.IO.File.ReadAllText(strTmpPath & bytMode.ToString & "-str")
+                    strJson = System.IO.File.ReadAllText(strDataPath & bytMode.ToString & "-str")
 
                     'DeSerialise it back into channels
-                    Channels = JsonConvert.DeserializeObject(Of List(Of channel))(strHashGroup)
+                    Channels = JsonConvert.DeserializeObject(Of List(Of channel))(strJson)
 
                     'Mark the favourite channels
-                    For Each objHide In FavouritesStore.Instance.FaveList
+                    For Each objFave In FavouritesStore.Instance.FaveList
 
-                        If objHide.optionType = "F" Then
+                        If objFave.optionType = "F" Then
 
                             'Find the channel related to this favourite
-                            Dim objChannel As channel = Channels.FirstOrDefault(Function(c) c.StreamID = objHide.optionId)
+                            Dim objChannel As channel = Channels.FirstOrDefault(Function(c) c.StreamID = objFave.optionId)
 
                             'Set the favourites attributre to F
                             If objChannel IsNot Nothing Then
@@ -500,7 +500,7 @@ Partial Public Class MainWindow
                     'Add the recently added category
                     Categories.Add(New Category With {.CategoryName = "** Recently Added **", .CategoryID = "0000", .CategoryAttribute = "R"})
 
-                    strHashGroup = System.IO.File.ReadAllText(strTmpPath & bytMode.ToString & "-str")
+                    strJson = System.IO.File.ReadAllText(strDataPath & bytMode.ToString & "-str")
 
                     'DeSerialise it back into channels
 
@@ -508,13 +508,13 @@ Partial Public Class MainWindow
 
                         Case 2
 
-                            TvShows = JsonConvert.DeserializeObject(Of List(Of tvshow))(strHashGroup)
+                            TvShows = JsonConvert.DeserializeObject(Of List(Of tvshow))(strJson)
 
                             'Set any watchlists that exist
-                            For Each objHide In WatchlistStore.Instance.WatchlistList
+                            For Each objWatch In WatchlistStore.Instance.WatchlistList
 
                                 'Find the tvshow related to this watchlist
-                                Dim objShow As tvshow = TvShows.FirstOrDefault(Function(t) t.SeriesID = objHide.SeriesOrMovieId)
+                                Dim objShow As tvshow = TvShows.FirstOrDefault(Function(t) t.SeriesID = objWatch.SeriesOrMovieId)
 
                                 'If it exists set the watchlist flag
                                 If objShow IsNot Nothing Then
@@ -525,13 +525,13 @@ Partial Public Class MainWindow
 
 
                         Case 3
-                            Movies = JsonConvert.DeserializeObject(Of List(Of movie))(strHashGroup).Where(Function(m) Not String.IsNullOrEmpty(m.MovieName)).ToList()
+                            Movies = JsonConvert.DeserializeObject(Of List(Of movie))(strJson).Where(Function(m) Not String.IsNullOrEmpty(m.MovieName)).ToList()
 
                             'Set any watchlists that exist
-                            For Each objHide In WatchlistStore.Instance.WatchlistList
+                            For Each objWatch In WatchlistStore.Instance.WatchlistList
 
                                 'Find the movie related to this watchlist
-                                Dim objMovie As movie = Movies.FirstOrDefault(Function(m) m.MovieID = objHide.SeriesOrMovieId)
+                                Dim objMovie As movie = Movies.FirstOrDefault(Function(m) m.MovieID = objWatch.SeriesOrMovieId)
 
                                 'If it exists set the watchlist flag
                                 If objMovie IsNot Nothing Then

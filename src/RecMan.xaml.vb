@@ -288,8 +288,8 @@ Partial Public Class recman
         ' A copy is walked, so LoadFiles may clear the list while durations are still loading.
         For Each file In Files.ToList()
             ' The path is copied into a local so the lambda does not capture the loop variable.
-            Dim FILE_PATH_LOCAL = file.FullPath
-            Dim durationText As String = Await Task.Run(Function() GetDuration(FILE_PATH_LOCAL))
+            Dim filePath = file.FullPath
+            Dim durationText As String = Await Task.Run(Function() GetDuration(filePath))
             Await Dispatcher.InvokeAsync(Sub() file.Duration = durationText)
         Next
         btnRefreshDirectory.IsEnabled = True
@@ -687,11 +687,11 @@ Partial Public Class recman
         ' The main window's overlay is hidden while the search dialog is open, then restored to
         ' its earlier state.
         Dim s As New search(1, dgEditChannels, mw.blnHiddenCheckboxState, mw.blnLockedCheckboxState)
-        Dim _store As Boolean = mw.OverlayPopup.IsOpen
+        Dim wasOpen As Boolean = mw.OverlayPopup.IsOpen
         mw.OverlayPopup.IsOpen = False
         s.ShowDialog()
         s = Nothing
-        mw.OverlayPopup.IsOpen = _store
+        mw.OverlayPopup.IsOpen = wasOpen
     End Sub
 
     Private Sub Window_PreviewKeyDown(sender As Object, e As KeyEventArgs)
@@ -778,7 +778,7 @@ Partial Public Class recman
     ''' </summary>
     Private Sub Window_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
         If Not String.IsNullOrEmpty(profile.RecordingFolder) Then
-            generic.IsRecordings(profile.RecordingFolder)
+            generic.SetRecordingsUNAIcon(profile.RecordingFolder)
         End If
     End Sub
 End Class

@@ -18,15 +18,15 @@ Public Class aboutwindow
         ' Each RichTextBox needs its own FlowDocument, because WPF lets a document belong to only
         ' one box at a time.
         Dim doc As New Documents.FlowDocument
-        Dim docdon As New Documents.FlowDocument
+        Dim docDonate As New Documents.FlowDocument
         doc.Blocks.Add(New Documents.Paragraph(New Documents.Run("STINGRAY is the 4th generation of Galvitec Player, coded exclusively for your favourite service.")))
         doc.Blocks.Add(New Documents.Paragraph(New Documents.Run("Written completely from scratch using 64-bit modern technologies, this is the best ever version of the product, adding more features to enhance your experience.")))
         doc.Blocks.Add(New Documents.Paragraph(New Documents.Run("Stingray was written by GalvitecM and uses the following libraries: LibVLCSharp, Newtonsoft JSON and WPF-UI.")))
         doc.Blocks.Add(New Documents.Paragraph(New Documents.Run("Thanks to testers and those who donated to Silkworm, your support is appreciated.")))
         Me.rtbAboutText.Document = doc
 
-        docdon.Blocks.Add(New Documents.Paragraph(New Documents.Run("STINGRAY is provided FREE OF CHARGE, however, if you would like to say thank you for the time and effort put into the app please consider making a donation; everything goes to hosting costs and ensures development continues.")))
-        Me.rtbDonateText.Document = docdon
+        docDonate.Blocks.Add(New Documents.Paragraph(New Documents.Run("STINGRAY is provided FREE OF CHARGE, however, if you would like to say thank you for the time and effort put into the app please consider making a donation; everything goes to hosting costs and ensures development continues.")))
+        Me.rtbDonateText.Document = docDonate
     End Sub
 
     ''' <summary>

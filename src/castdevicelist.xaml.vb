@@ -7,7 +7,7 @@ Public Class castdevicelist
 
     Public SelectedDeviceNumber As Integer
 
-    Public Sub New(ByVal blnPromptToSelect, ByVal lstCastDevices)
+    Public Sub New(ByVal blnPromptToSelect, ByVal objCastables)
         ' This call is required by the designer.
         InitializeComponent()
         ' Cleared in Window_Closed, which runs however the dialog ends.
@@ -19,14 +19,14 @@ Public Class castdevicelist
             ' A disabled grid can't change selection, so list-only mode never picks a device.
             dgCastableDevices.IsEnabled = False
         End If
-        dgCastableDevices.ItemsSource = lstCastDevices._rendererItems
+        dgCastableDevices.ItemsSource = objCastables.RendererItems
     End Sub
 
     Private Sub btnCloseOrCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCloseOrCancel.Click
-        CloseType()
+        CloseDialog()
     End Sub
 
-    Private Sub CloseType()
+    Private Sub CloseDialog()
         ' The button text decides the result: "Close" gives True and "Cancel" gives False.
         If btnCloseOrCancel.Content = "Close" Then
             Me.DialogResult = True
@@ -37,7 +37,7 @@ Public Class castdevicelist
 
     Private Sub Window_PreviewKeyDown(sender As Object, e As KeyEventArgs)
         If e.Key = Key.Escape Then
-            CloseType()
+            CloseDialog()
         End If
     End Sub
 

@@ -385,11 +385,11 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         strBookmarksHeading = dgBookmarks.Items.Count.ToString & " " & GetLongNameVodOrSeries(bytOpMode) & " Bookmarks"
         SetDeleteAllBookmarksButton()
     End Sub
-    Private Sub SetWatchlistDisplay(bytOpMod As Byte)
+    Private Sub SetWatchlistDisplay(bytOpMode As Byte)
         watchlistList.Clear()
         'Puts entries into Watchlist Manager Display:
         For Each itm In WatchlistStore.Instance.WatchlistList
-            If itm.WatchType = generic.SeriesOrVod(bytOpMod) Then
+            If itm.WatchType = generic.SeriesOrVod(bytOpMode) Then
                 watchlistList.Add(New WatchlistDisplay With {.wlName = itm.WatchName, .wlID = itm.SeriesOrMovieId})
             End If
         Next
@@ -595,19 +595,19 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         Dim mw As MainWindow = DirectCast(Application.Current.MainWindow, MainWindow)
         'Enter USER PIN
         Dim objChangePIN = New userpin("Enter NEW PIN")
-        Dim tmp As Boolean = mw.OverlayPopup.IsOpen
+        Dim wasOpen As Boolean = mw.OverlayPopup.IsOpen
         mw.OverlayPopup.IsOpen = False
         Dim result As Boolean = objChangePIN.ShowDialog()
-        mw.OverlayPopup.IsOpen = tmp
+        mw.OverlayPopup.IsOpen = wasOpen
         If result Then
             'grab the new PIN
             Dim strNewPIN = objChangePIN.strEnteredPIN
             'Ask for confirm
             Dim objConfirmPin = New userpin("CONFIRM NEW PIN")
-            tmp = mw.OverlayPopup.IsOpen
+            wasOpen = mw.OverlayPopup.IsOpen
             mw.OverlayPopup.IsOpen = False
             Dim resultConfirmPIN As Boolean = objConfirmPin.ShowDialog()
-            mw.OverlayPopup.IsOpen = tmp
+            mw.OverlayPopup.IsOpen = wasOpen
             If resultConfirmPIN Then
                 'Check PINs match:
                 If strNewPIN = objConfirmPin.strEnteredPIN Then
@@ -633,16 +633,16 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         If bytOpMode = 1 Then
             If FavouritesStore.Instance.FaveList.Count = 0 Then
                 'Hide if we have no hidden items:
-                mw.ShowOrHowHiddenUNA(False)
+                mw.ShowOrHideHiddenUNA(False)
             Else
                 'Find if we have hidden items:
                 For Each itm In FavouritesStore.Instance.FaveList
                     If itm.optionType = "H" Then
-                        mw.ShowOrHowHiddenUNA(True)
+                        mw.ShowOrHideHiddenUNA(True)
                         Exit Sub
                     End If
                 Next
-                mw.ShowOrHowHiddenUNA(False)
+                mw.ShowOrHideHiddenUNA(False)
             End If
         End If
     End Sub

@@ -48,7 +48,7 @@ Public Class channelupdater
         ' and show the message instead.
         If Not strData = Nothing Then
             'write cat file
-            Dim swWriter As New StreamWriter(MainWindow.strTmpPath & bytNumber & "-" & strSuffix, False)
+            Dim swWriter As New StreamWriter(MainWindow.strDataPath & bytNumber & "-" & strSuffix, False)
             swWriter.WriteLine(strData)
             swWriter.Close()
         Else
@@ -72,9 +72,9 @@ Public Class channelupdater
             ' Old files are removed first, so a file that exists afterwards was written by this
             ' run.
             For i = 1 To 3
-                strPath = MainWindow.strTmpPath & i & "-cat"
+                strPath = MainWindow.strDataPath & i & "-cat"
                 If File.Exists(strPath) Then File.Delete(strPath)
-                strPath = MainWindow.strTmpPath & i & "-str"
+                strPath = MainWindow.strDataPath & i & "-str"
                 If File.Exists(strPath) Then File.Delete(strPath)
 
             Next
@@ -124,7 +124,7 @@ Public Class channelupdater
 
             ' The recorded time is the live TV category file's write time, kept as it was when
             ' no file was written.
-            Dim fileTimer As FileInfo = New FileInfo(MainWindow.strTmpPath + "1-cat")
+            Dim fileTimer As FileInfo = New FileInfo(MainWindow.strDataPath + "1-cat")
             If fileTimer.Exists Then profile.ChannelFileDate = fileTimer.LastWriteTime
 
             Me.Cursor = Cursors.Arrow

@@ -59,12 +59,12 @@ Public Class diagnostics
 
     Private Sub PopulateFilelistGrid()
         Filelist.Clear()
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "1-cat", "Live Categories"))
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "1-str", "Live Channels"))
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "2-cat", "VOD Series Categories"))
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "2-str", "VOD Series Shows"))
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "3-cat", "VOD Movie Categories"))
-        Filelist.Add(GetFileInformation(mw.strTmpPath & "3-str", "VOD Movie Movies"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "1-cat", "Live Categories"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "1-str", "Live Channels"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "2-cat", "VOD Series Categories"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "2-str", "VOD Series Shows"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "3-cat", "VOD Movie Categories"))
+        Filelist.Add(GetFileInformation(mw.strDataPath & "3-str", "VOD Movie Movies"))
         ' Must run after all six entries are added, because the status text is built by scanning
         ' Filelist.
         FileStatus = GetStatusText()

@@ -105,7 +105,7 @@ Partial Public Class epg
             epg_available_store.Instance.DetermineEPGToDownload(OurEPG)
             ' The local copy sits at the temp path plus target_filename. The log entry is written
             ' only when a file was actually deleted.
-            Dim fname = MainWindow.strTmpPath & OurEPG.target_filename
+            Dim fname = MainWindow.strDataPath & OurEPG.target_filename
             If IO.File.Exists(fname) Then
                 IO.File.Delete(fname)
                 epg_available_store.Instance.AddLog("Unsubcribed from and deleted " & OurEPG.description)
@@ -162,7 +162,7 @@ Partial Public Class epg
                 End If
                 ' If the source is not available, the list is left as it was.
                 If IsEPGAvailable(thisEPGType) Then
-                    Dim FullFilePath = mw.strTmpPath & GetEPGFilename(thisEPGType)
+                    Dim FullFilePath = mw.strDataPath & GetEPGFilename(thisEPGType)
                     Dim thisdate As Date
                     ' For today the current time is passed, and for other days midnight of that
                     ' date.
@@ -219,21 +219,21 @@ Partial Public Class epg
     End Sub
 
     Private Sub btnAddManual_Click(sender As Object, e As RoutedEventArgs) Handles btnAddManual.Click
-        Dim require As New addmanualrequest
+        Dim manualRequest As New addmanualrequest
         ' Category and channel are prefilled only when exactly one is selected. Otherwise they
         ' keep the request's defaults.
         If dgEPGCategory.SelectedItems.Count = 1 Then
             Dim CatObj As New Category
             CatObj = TryCast(dgEPGCategory.SelectedItem, Category)
-            require.CategoryID = CatObj.CategoryID
+            manualRequest.CategoryID = CatObj.CategoryID
         End If
         If dgEPGChannels.SelectedItems.Count = 1 Then
             Dim chanobj As New channel
             chanobj = TryCast(dgEPGChannels.SelectedItem, channel)
-            require.ChannelID = chanobj.StreamID
-            require.ChannelName = chanobj.ChannelName
+            manualRequest.ChannelID = chanobj.StreamID
+            manualRequest.ChannelName = chanobj.ChannelName
         End If
-        Dim aRecMan As New recman(Nothing, Nothing, profile, "ADDM", require, Nothing)
+        Dim aRecMan As New recman(Nothing, Nothing, profile, "ADDM", manualRequest, Nothing)
         aRecMan.Show()
     End Sub
     Private Sub cbFilterEPG_Click(sender As Object, e As RoutedEventArgs) Handles cbFilterEPG.Click
@@ -245,9 +245,9 @@ Partial Public Class epg
                     filteredChannels.Add(thischan)
                     If Not IsInFilteredCatlist(thischan.CategoryId) Then
                         Dim onecat As New Category
-                        For Each songCat In mw.Categories
-                            If songCat.CategoryID = thischan.CategoryId Then
-                                filteredCategories.Add(songCat)
+                        For Each thisCat In mw.Categories
+                            If thisCat.CategoryID = thischan.CategoryId Then
+                                filteredCategories.Add(thisCat)
                                 Exit For
                             End If
                         Next
@@ -305,7 +305,7 @@ Partial Public Class epg
         End If
 
     End Function
-    Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
+    Private Sub btnSearchEPG_Click(sender As Object, e As RoutedEventArgs)
         ' The search window is held on mw only while the modal dialog is open.
         mw.scrEPGSearch = New epg_search
         mw.scrEPGSearch.ShowDialog

@@ -92,13 +92,13 @@ Public Class epg_search
         intNumSearches += 1
 
         Dim strSearchCriteria As String = tbSearchCriteria.Text
-        Dim strSearchMode As epgmodule.EpgSearchMode
+        Dim searchMode As epgmodule.EpgSearchMode
         If rbSearchTitle.IsChecked Then
-            strSearchMode = epgmodule.EpgSearchMode.TitleOnly
+            searchMode = epgmodule.EpgSearchMode.TitleOnly
         ElseIf rbSearchDesc.IsChecked Then
-            strSearchMode = epgmodule.EpgSearchMode.DescriptionOnly
+            searchMode = epgmodule.EpgSearchMode.DescriptionOnly
         Else
-            strSearchMode = epgmodule.EpgSearchMode.Both
+            searchMode = epgmodule.EpgSearchMode.Both
         End If
 
         Dim lstEPGFiles As New List(Of String)
@@ -107,7 +107,7 @@ Public Class epg_search
         For Each file In epg_available_store.Instance.EPGAvailableList
             If file.subscribed Then
                 If epgmodule.IsEPGAvailable(file.identifier) Then
-                    lstEPGFiles.Add(mw.strTmpPath & epgmodule.GetEPGFilename(file.identifier))
+                    lstEPGFiles.Add(mw.strDataPath & epgmodule.GetEPGFilename(file.identifier))
                 End If
             End If
         Next
@@ -124,8 +124,8 @@ Public Class epg_search
         ' task then only touches the file list, the criteria and the mode it captured.
         Task.Run(Sub()
                      Dim lstResults As New List(Of epg_programme)
-                     For Each epg In lstEPGFiles
-                         lstResults.AddRange(epgmodule.SearchProgrammes(epg, strSearchCriteria, strSearchMode))
+                     For Each strEPGFile In lstEPGFiles
+                         lstResults.AddRange(epgmodule.SearchProgrammes(strEPGFile, strSearchCriteria, searchMode))
                      Next
 
                      ' Invoke blocks until the results are added, so the count below sees the full

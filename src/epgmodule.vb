@@ -34,11 +34,11 @@ Module epgmodule
 
         Try
             ' 1. Prepare Date Variables
-            Dim isCompressed As Boolean
+            Dim isAlpha As Boolean
             Dim targetDateOnly As Date = targetDate.Date
 
             ' The target point in time in UTC (to check against 'now < stop')
-            Dim UnixUTCTime As DateTimeOffset = targetDate.ToUniversalTime
+            Dim targetUtcTime As DateTimeOffset = targetDate.ToUniversalTime
 
             ' 2. File Stream Setup
             Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
@@ -46,9 +46,9 @@ Module epgmodule
 
                 If filePath.EndsWith(".gz", StringComparison.OrdinalIgnoreCase) Then
                     stream = New GZipStream(fs, CompressionMode.Decompress)
-                    isCompressed = False
+                    isAlpha = False
                 Else
-                    isCompressed = True
+                    isAlpha = True
                 End If
 
                 ' 3. XML Reader Configuration
@@ -72,19 +72,19 @@ Module epgmodule
                             Dim progEndUTC As DateTimeOffset = progEnd.ToUniversalTime
 
                             ' --- FILTERING LOGIC ---
-                            Dim watchForProg As Boolean = False
+                            Dim includeProg As Boolean = False
 
                             If mode = EpgMode.NowNext Then
                                 ' Strict Logic: Current Time is between Start and Stop
                                 ' Note: Checks 'Now < Stop' to prevent adding the program that just finished.
-                                Dim isCurrent As Boolean = (UnixUTCTime >= progStartUTC) AndAlso (UnixUTCTime < progEndUTC)
+                                Dim isCurrent As Boolean = (targetUtcTime >= progStartUTC) AndAlso (targetUtcTime < progEndUTC)
 
                                 ' Special Case: If we have exactly 1 programme, and it matches the target date 
                                 ' (even if not currently broadcasting), treat as Now.
                                 Dim isTruncatedCase As Boolean = (programmes.Count = 1) AndAlso (progStart.Date = targetDateOnly)
 
                                 If isCurrent OrElse isTruncatedCase Then
-                                    watchForProg = True
+                                    includeProg = True
                                 End If
 
                             ElseIf mode = EpgMode.Day Then
@@ -95,17 +95,17 @@ Module epgmodule
 
                                     ' 2. If the requested date is TODAY, don't show past shows (Standard EPG behavior)
                                     If targetDate.Date = Today Then
-                                        watchForProg = (progEndUTC > UnixUTCTime)
+                                        includeProg = (progEndUTC > targetUtcTime)
                                     Else
                                         ' Future or Past date requested: Show everything on that date
-                                        watchForProg = True
+                                        includeProg = True
                                     End If
                                 End If
                             End If
 
                             ' Add to collection if passed criteria
-                            If watchForProg = True Then
-                                programmes.Add(ParseProgrammeNode(reader.ReadSubtree, isCompressed, False))
+                            If includeProg = True Then
+                                programmes.Add(ParseProgrammeNode(reader.ReadSubtree, isAlpha, False))
 
                                 ' Optimization for NowNext: Stop after finding Now and Next
                                 If mode = EpgMode.NowNext AndAlso programmes.Count = 2 Then

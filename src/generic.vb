@@ -294,7 +294,7 @@ Module generic
 
     Public Function GetNowNext(EpgId As String, EpgType As String, blnReturnNow As Boolean, clsStreamData As Object) As String
         Dim type = If(EpgType Is Nothing, "int_alpha", EpgType)
-        Dim epgPath As String = MainWindow.strTmpPath & epgmodule.GetEPGFilename(type)
+        Dim epgPath As String = MainWindow.strDataPath & epgmodule.GetEPGFilename(type)
         If Not epgmodule.IsEPGAvailable(type) Then Return ""
 
         ' Query Now/Next
@@ -379,13 +379,13 @@ Module generic
     Public Sub SetBookmarkUNAIcon(bytOpMode As Byte)
 
         Dim strWLOpMode = SeriesOrVod(bytOpMode)
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
         If (Stingray.WatchlistStore.Instance.WatchlistList.FirstOrDefault(Function(w) w.WatchType = strWLOpMode) IsNot Nothing) Or
            (Stingray.bookmarkstore.Instance.BookmarkList.FirstOrDefault(Function(w) w.BookmarkType = strWLOpMode) IsNot Nothing) Then
 
-            MainParams.imgBookmark.Visibility = Visibility.Visible
+            main.imgBookmark.Visibility = Visibility.Visible
         Else
-            MainParams.imgBookmark.Visibility = Visibility.Hidden
+            main.imgBookmark.Visibility = Visibility.Hidden
         End If
 
     End Sub
@@ -393,12 +393,12 @@ Module generic
     Public Sub SetPlaylistUNAIcon(bytOpMode As Byte)
 
         Dim strOpMode = SeriesOrVod(bytOpMode)
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
         If (Stingray.playliststore.Instance.PlaylistList.FirstOrDefault(Function(w) w.PlaylistType = strOpMode) IsNot Nothing) Then
 
-            MainParams.imgPlaylist.Visibility = Visibility.Visible
+            main.imgPlaylist.Visibility = Visibility.Visible
         Else
-            MainParams.imgPlaylist.Visibility = Visibility.Hidden
+            main.imgPlaylist.Visibility = Visibility.Hidden
         End If
 
     End Sub
@@ -420,8 +420,8 @@ Module generic
 
     Public Function CheckChannelFiles() As Boolean
         Dim strChannelFileDate As String = Nothing
-        If System.IO.File.Exists(MainWindow.strTmpPath & "1-cat") Then
-            Dim fi As New System.IO.FileInfo(MainWindow.strTmpPath & "1-cat")
+        If System.IO.File.Exists(MainWindow.strDataPath & "1-cat") Then
+            Dim fi As New System.IO.FileInfo(MainWindow.strDataPath & "1-cat")
             strChannelFileDate = fi.LastWriteTime
         Else
             Return True
@@ -443,42 +443,42 @@ Module generic
 
     Public Sub ShowChannelManager(bytOpMode As Byte)
 
-        Dim MainWindowParams = CType(Application.Current.MainWindow, MainWindow)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
 
         Dim ourCatID As String
-        If Not MainWindowParams.dgCategory.SelectedItem Is Nothing Then
-            ourCatID = TryCast(MainWindowParams.dgCategory.SelectedItem, Category).CategoryID.ToString
+        If Not main.dgCategory.SelectedItem Is Nothing Then
+            ourCatID = TryCast(main.dgCategory.SelectedItem, Category).CategoryID.ToString
         Else
             ourCatID = "----"
         End If
         Dim chanMan As New channelmanager(bytOpMode, profile, ourCatID)
 
-        Dim wasOpen = MainWindowParams.OverlayPopup.IsOpen
-        MainWindowParams.OverlayPopup.IsOpen = False
-        MainWindowParams.FlushDispatcher()
+        Dim wasOpen = main.OverlayPopup.IsOpen
+        main.OverlayPopup.IsOpen = False
+        main.FlushDispatcher()
         AnotherScreenOpen = True
         Dim blnReturn As Boolean = chanMan.ShowDialog()
-        MainWindowParams.OverlayPopup.IsOpen = wasOpen
+        main.OverlayPopup.IsOpen = wasOpen
         AnotherScreenOpen = False
 
-        If bytOpMode = 1 Then MainWindowParams.PopulateCategory(bytOpMode, MainWindowParams.dgCategory, Nothing)
+        If bytOpMode = 1 Then main.PopulateCategory(bytOpMode, main.dgCategory, Nothing)
 
         If blnReturn Then
             If Not chanMan.selectedBookmark Is Nothing Then
                 Dim strDisplayUrl As String
                 strDisplayUrl = GeneratePlayUrl(MainWindow.strAlphaURL, MainWindow.bytOperatingMode, chanMan.selectedBookmark.bmStreamID, "", chanMan.selectedBookmark.bmContainerExtension)
-                MainWindowParams.ConnectAndPlay(MainWindow.streamData, strDisplayUrl, chanMan.selectedBookmark.bmName, chanMan.selectedBookmark.bmStreamID, False, chanMan.selectedBookmark.bmContainerExtension, chanMan.selectedBookmark.bmOrigPosition, Nothing, Nothing)
+                main.ConnectAndPlay(MainWindow.streamData, strDisplayUrl, chanMan.selectedBookmark.bmName, chanMan.selectedBookmark.bmStreamID, False, chanMan.selectedBookmark.bmContainerExtension, chanMan.selectedBookmark.bmOrigPosition, Nothing, Nothing)
             Else
                 If bytOpMode = 2 Then
                     If Not chanMan.Ourshow Is Nothing Then
-                        MainWindowParams.ShowSeriesExplorer(chanMan.Ourshow)
+                        main.ShowSeriesExplorer(chanMan.Ourshow)
                     Else
                         ShowMessageBox("Series may not be present anymore or there's a problem accessing the server")
                         Exit Sub
                     End If
                 Else
                     If Not chanMan.OurMovie Is Nothing Then
-                        MainWindowParams.ShowMovieExplorer(chanMan.OurMovie)
+                        main.ShowMovieExplorer(chanMan.OurMovie)
                     Else
                         ShowMessageBox("Movie may not be present anymore or there's a problem accessing the server")
                         Exit Sub
@@ -496,7 +496,7 @@ Module generic
     Public Function GetCategoryFromId(strCatId As String, lstSource As List(Of Category)) As String
 
         ' find category based on id
-        Dim MainWindowParams = CType(Application.Current.MainWindow, MainWindow)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
         For Each item As Category In lstSource
             If item.CategoryID = strCatId Then
                 Return item.CategoryName
@@ -506,8 +506,8 @@ Module generic
     End Function
     Public Function GetChannelNameFromId(strChannelId As String) As String
 
-        Dim MainWindowParams = CType(Application.Current.MainWindow, MainWindow)
-        For Each item As channel In MainWindowParams.Channels
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
+        For Each item As channel In main.Channels
             If item.StreamID = strChannelId Then
                 Return item.ChannelName
             End If
@@ -516,9 +516,9 @@ Module generic
     End Function
 
     Public Function GetUnfilteredTVCategories()
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
         Dim lstCategories As List(Of Category)
-        Dim strCats = System.IO.File.ReadAllText(MainWindow.strTmpPath & "1-cat")
+        Dim strCats = System.IO.File.ReadAllText(MainWindow.strDataPath & "1-cat")
         lstCategories = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Category))(strCats)
         Return lstCategories
     End Function
@@ -526,9 +526,9 @@ Module generic
     Public Function GetChannelIndex(strStreamId As String) As Integer
 
         Dim intReturn As Integer
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
-        For i As Integer = 0 To MainParams.Channels.Count - 1
-            If MainParams.Channels(i).StreamID = strStreamId Then
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
+        For i As Integer = 0 To main.Channels.Count - 1
+            If main.Channels(i).StreamID = strStreamId Then
                 intReturn = i
                 Exit For
             End If
@@ -539,9 +539,9 @@ Module generic
     Public Function GetChannelIndexFromList(strStreamId As String) As Integer
 
         Dim intReturn As Integer
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
-        For i As Integer = 0 To MainParams.ChannelList.Count - 1
-            If MainParams.ChannelList(i).StreamID = strStreamId Then
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
+        For i As Integer = 0 To main.ChannelList.Count - 1
+            If main.ChannelList(i).StreamID = strStreamId Then
                 intReturn = i
                 Exit For
             End If
@@ -552,9 +552,9 @@ Module generic
     Public Function GetCategoryIndex(strCategoryId As String) As Integer
 
         Dim intReturn As Integer
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
-        For i As Integer = 0 To MainParams.Categories.Count - 1
-            If MainParams.Categories(i).CategoryID = strCategoryId Then
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
+        For i As Integer = 0 To main.Categories.Count - 1
+            If main.Categories(i).CategoryID = strCategoryId Then
                 intReturn = i
                 Exit For
             End If
@@ -596,8 +596,8 @@ Module generic
 
     End Function
 
-    Public Sub IsRecordings(recfolder As String)
-        Dim MainParams = CType(Application.Current.MainWindow, MainWindow)
+    Public Sub SetRecordingsUNAIcon(recfolder As String)
+        Dim main = CType(Application.Current.MainWindow, MainWindow)
 
         Dim mp4Files As String() = Directory.GetFiles(recfolder, "*.mp4")
         Dim tsFiles As String() = Directory.GetFiles(recfolder, "*.ts")
@@ -605,11 +605,11 @@ Module generic
         Dim totalFiles As Integer = mp4Files.Concat(tsFiles).Concat(mkvfiles).Count()
 
         If totalFiles > 0 Then
-            MainParams.imgRecordings.Visibility = Visibility.Visible
+            main.imgRecordings.Visibility = Visibility.Visible
             Exit Sub
         End If
 
-        MainParams.imgRecordings.Visibility = Visibility.Hidden
+        main.imgRecordings.Visibility = Visibility.Hidden
     End Sub
 
     Public Function GenerateUuidFromStrings(ParamArray parts As String()) As Guid

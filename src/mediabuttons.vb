@@ -97,7 +97,7 @@ Module mediabuttons
         mainWin.FullscreenToggle(False)
     End Sub
 
-    Public Sub FastFowardPressed()
+    Public Sub FastForwardPressed()
         ' Seeking applies only when bytOperatingMode is above 1 or a recording is playing.
         ' Player.Time is in milliseconds, so 10000 is a 10 second jump.
         If MainWindow.bytOperatingMode > 1 Or mainWin.blnPlayingRecording Then
@@ -137,19 +137,19 @@ Module mediabuttons
                     Dim rendererName As String
                     ' With more than one device the user picks, and -1 means cancelled. With
                     ' none the user is told so; otherwise entry 0 is used directly.
-                    If mainWin.castables._rendererItems.count > 1 Then
+                    If mainWin.castables.RendererItems.count > 1 Then
                         rendererIndex = mainWin.OpenCastListScreen(True, mainWin.castables)
                         If rendererIndex > -1 Then
-                            rendererName = mainWin.castables._rendererItems(rendererIndex).name
-                            CastAway(mainWin.castables._rendererItems(rendererIndex), rendererName)
+                            rendererName = mainWin.castables.RendererItems(rendererIndex).name
+                            StartCasting(mainWin.castables.RendererItems(rendererIndex), rendererName)
                         Else
                             generic.ShowMessageBox("Casting cancelled")
                         End If
-                    ElseIf mainWin.castables._rendererItems.count = 0 Then
+                    ElseIf mainWin.castables.RendererItems.count = 0 Then
                         generic.ShowMessageBox(mainWin.castables.ReturnDevicesAsString())
                     Else
-                        rendererName = mainWin.castables._rendererItems(0).name
-                        CastAway(mainWin.castables._rendererItems(0), rendererName)
+                        rendererName = mainWin.castables.RendererItems(0).name
+                        StartCasting(mainWin.castables.RendererItems(0), rendererName)
                     End If
                 End If
             End If
@@ -159,7 +159,7 @@ Module mediabuttons
     ''' <summary>
     ''' CastingFlashState is reset before the timer starts, so the first tick paints AliceBlue.
     ''' </summary>
-    Private Sub CastAway(devCastDevice As Object, strDevName As Object)
+    Private Sub StartCasting(devCastDevice As Object, strDevName As Object)
         mainWin.Player.SetRenderer(devCastDevice)
         mainWin.btnCastingStartStop.ToolTip = "Casting to: " & strDevName
         mainWin.castingTimer.IsEnabled = True

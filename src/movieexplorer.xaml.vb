@@ -88,9 +88,9 @@ Public Class movieexplorer
     End Sub
 
     Private Sub btnAddPlaylist_Click(sender As Object, e As RoutedEventArgs) Handles btnAddPlaylist.Click
-        ' The same user and movie always hash to the same session id.
-        Dim iSessionId As Integer = GetStableHash(CType(Application.Current, Application).userprofile.Username & ourmovie.MovieId & 3)
-        mw.AddOrRemovePlaylist("A", playliststore.Instance.PlaylistList, Nothing, ourmovie.MovieId, ourmovie.MovieName, "V", False, iSessionId, ourmovie.ContainerExtension, False)
+        ' The same user and movie always hash to the same play id.
+        Dim intPlayId As Integer = GetStableHash(CType(Application.Current, Application).userprofile.Username & ourmovie.MovieId & 3)
+        mw.AddOrRemovePlaylist("A", playliststore.Instance.PlaylistList, Nothing, ourmovie.MovieId, ourmovie.MovieName, "V", False, intPlayId, ourmovie.ContainerExtension, False)
         generic.ShowMessageBox(ourmovie.MovieName & " added to the Playlist.")
         ' Disabled after adding, matching the state the dialog opens in when isonplaylist is set.
         btnAddPlaylist.IsEnabled = False

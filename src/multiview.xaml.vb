@@ -166,8 +166,8 @@ Public Class multiview
             Else
                 _selectedChannel.StreamID = alreadyPlaying
             End If
-            Dim _aURL As String = GeneratePlayUrl(mw.strAlphaURL, 1, _selectedChannel.StreamID, profile.StreamType, "")
-            Dim _media As New Media(mw.LibVLC, New Uri(_aURL))
+            Dim strPlayUrl As String = GeneratePlayUrl(mw.strAlphaURL, 1, _selectedChannel.StreamID, profile.StreamType, "")
+            Dim _media As New Media(mw.LibVLC, New Uri(strPlayUrl))
             targetPlayer.Play(_media)
             _media.Dispose()
             sourceGrid.Visibility = Visibility.Collapsed

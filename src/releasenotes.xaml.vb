@@ -31,9 +31,9 @@ Public Class releasenotes
     ''' </summary>
     Private Async Sub LoadChangelog()
         Try
-            Dim i = Await GetVersionHistory(mw.strAppVersion)
+            Dim lstEntries = Await GetVersionHistory(mw.strAppVersion)
             LogEntries.Clear()
-            For Each entry In i
+            For Each entry In lstEntries
                 LogEntries.Add(entry)
             Next
         Catch ex As Exception

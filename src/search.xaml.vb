@@ -148,14 +148,14 @@ Public Class search
                 End If
 
                 ' Only the four fields below are carried into the result items.
-                Dim lstComplexChannels As New List(Of channel)
+                Dim lstMatchingChannels As New List(Of channel)
 
                 For Each cc In mw.Channels
                     If cc.ChannelName.ToLower.Contains(strCriteria) Then
                         ' Each call rebuilds the category list and rescans the favourites, once
                         ' per matching channel.
-                        If AddToList(cc.CategoryId, blnIncludeHidden, blnIncludeLocked) Then
-                            lstComplexChannels.Add(New channel With {
+                        If IsCategoryIncluded(cc.CategoryId, blnIncludeHidden, blnIncludeLocked) Then
+                            lstMatchingChannels.Add(New channel With {
                                 .CategoryId = cc.CategoryId,
                                 .ChannelName = cc.ChannelName,
                                 .IsFavourite = cc.IsFavourite,
@@ -167,13 +167,13 @@ Public Class search
 
                 ' With no matches the grid and counter stay as they were and the dialog stays
                 ' open.
-                If lstComplexChannels.Count = 0 Then
+                If lstMatchingChannels.Count = 0 Then
                     generic.ShowMessageBox("No results returned")
                     Return
                 Else
                     '' Update collection view
-                    lstComplexChannels.Sort(Function(a, b) a.ChannelName.CompareTo(b.ChannelName))
-                    dgDatagrid.ItemsSource = lstComplexChannels
+                    lstMatchingChannels.Sort(Function(a, b) a.ChannelName.CompareTo(b.ChannelName))
+                    dgDatagrid.ItemsSource = lstMatchingChannels
                 End If
 
                 '' Update counter
@@ -183,13 +183,13 @@ Public Class search
 
             Case 2
 
-                Dim lstComplexTvShows As New List(Of tvshow)
+                Dim lstMatchingTvShows As New List(Of tvshow)
 
                 For Each tvs In mw.TvShows
                     ' A null name becomes "", which never contains non-empty criteria, so null
                     ' names never reach the sort below.
                     If If(tvs.ShowName, "").ToLower.Contains(strCriteria) Then
-                        lstComplexTvShows.Add(New tvshow With {
+                        lstMatchingTvShows.Add(New tvshow With {
                             .CategoryId = tvs.CategoryId,
                             .OnWatchlist = tvs.OnWatchlist,
                             .SeriesID = tvs.SeriesID,
@@ -201,13 +201,13 @@ Public Class search
                     End If
                 Next
 
-                If lstComplexTvShows.Count = 0 Then
+                If lstMatchingTvShows.Count = 0 Then
                     generic.ShowMessageBox("No results returned")
                     Return
                 Else
                     '' Update collection view
-                    lstComplexTvShows.Sort(Function(a, b) a.ShowName.CompareTo(b.ShowName))
-                    dgDatagrid.ItemsSource = lstComplexTvShows
+                    lstMatchingTvShows.Sort(Function(a, b) a.ShowName.CompareTo(b.ShowName))
+                    dgDatagrid.ItemsSource = lstMatchingTvShows
                 End If
 
                 '' Update counter
@@ -217,11 +217,11 @@ Public Class search
 
             Case 3
 
-                Dim lstComplexMovies As New List(Of movie)
+                Dim lstMatchingMovies As New List(Of movie)
 
                 For Each mov In mw.Movies
                     If If(mov.MovieName, "").ToLower.Contains(strCriteria) Then
-                        lstComplexMovies.Add(New movie With {
+                        lstMatchingMovies.Add(New movie With {
                             .CategoryId = mov.CategoryId,
                             .ContainerExtension = mov.ContainerExtension,
                             .MovieDuration = mov.MovieDuration,
@@ -236,13 +236,13 @@ Public Class search
                     End If
                 Next
 
-                If lstComplexMovies.Count = 0 Then
+                If lstMatchingMovies.Count = 0 Then
                     generic.ShowMessageBox("No results returned")
                     Return
                 Else
                     '' Update collection view
-                    lstComplexMovies.Sort(Function(a, b) a.MovieName.CompareTo(b.MovieName))
-                    dgDatagrid.ItemsSource = lstComplexMovies
+                    lstMatchingMovies.Sort(Function(a, b) a.MovieName.CompareTo(b.MovieName))
+                    dgDatagrid.ItemsSource = lstMatchingMovies
                 End If
 
                 '' Update counter
@@ -257,7 +257,7 @@ Public Class search
     ''' Every channel's CategoryId must exist in the unfiltered category list, or the lookup below
     ''' yields Nothing and the attribute read throws.
     ''' </summary>
-    Private Function AddToList(strCatId As String, blnIncludeHidden As Boolean, blnIncludeLocked As Boolean) As Boolean
+    Private Function IsCategoryIncluded(strCatId As String, blnIncludeHidden As Boolean, blnIncludeLocked As Boolean) As Boolean
 
         '' Function compares user's favorites with hidden/locked categories
         Dim blnReturnValue As Boolean
@@ -310,14 +310,14 @@ Public Class search
     Private Sub SetCheckBoxes()
 
         '' Check how many categories need to be adjusted
-        Dim lngHidden As Integer
-        Dim lngLocked As Integer
+        Dim intHidden As Integer
+        Dim intLocked As Integer
         For Each h As favourites In FavouritesStore.Instance.FaveList
             Select Case h.optionType
                 Case "H"
-                    lngHidden += 1
+                    intHidden += 1
                 Case "L"
-                    lngLocked += 1
+                    intLocked += 1
             End Select
         Next
 
@@ -325,19 +325,19 @@ Public Class search
         cbIncludeLocked.IsChecked = LockedCheckboxState
 
         '' Are there any hidden categories?
-        If lngHidden = 0 Then
+        If intHidden = 0 Then
             cbIncludeHidden.IsEnabled = False
         Else
             cbIncludeHidden.IsEnabled = True
-            strIncludeHiddenLabel = strIncludeHiddenLabel & " (" & lngHidden.ToString & ")"
+            strIncludeHiddenLabel = strIncludeHiddenLabel & " (" & intHidden.ToString & ")"
         End If
 
         '' Are there any locked categories?
-        If lngLocked = 0 Then
+        If intLocked = 0 Then
             cbIncludeLocked.IsEnabled = False
         Else
             cbIncludeLocked.IsEnabled = True
-            strIncludeLockedLabel = strIncludeLockedLabel & " (" & lngLocked.ToString & ")"
+            strIncludeLockedLabel = strIncludeLockedLabel & " (" & intLocked.ToString & ")"
         End If
 
     End Sub

@@ -19,11 +19,11 @@ Module timers
         If mainWin.tbLocalTime.Text = strNow Then Exit Sub
         ' "GMT Standard Time" is the Windows zone for UK time, including daylight saving, so
         ' in summer this is one hour ahead of UTC.
-        Dim utcTime As DateTime = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(DateTime.UtcNow, "GMT Standard Time")
+        Dim ukTime As DateTime = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(DateTime.UtcNow, "GMT Standard Time")
         ' Both labels take the default string form of a DateTime. The schedule checks compare
         ' this text as a date, because a schedule time at midnight is held without its time.
         mainWin.tbLocalTime.Text = strNow
-        mainWin.tbUKTime.Text = utcTime
+        mainWin.tbUKTime.Text = ukTime
 
         ' Only the first schedule entry is checked. The start must match the second the clock
         ' label shows.

@@ -34,20 +34,19 @@ Public Class updateoptions
     End Sub
 
     Private Async Sub btnPortableUpgrade_Click(sender As Object, e As RoutedEventArgs) Handles btnPortableUpgrade.Click
-        Dim __owner As Window = Application.Current.MainWindow
-        Dim __browser As New OpenFolderDialog With {.Title = "Where to save file?", .InitialDirectory = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")}
-        __browser.Multiselect = False
-        Dim __browseresult = __browser.ShowDialog()
+        Dim folderDialog As New OpenFolderDialog With {.Title = "Where to save file?", .InitialDirectory = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")}
+        folderDialog.Multiselect = False
+        Dim result = folderDialog.ShowDialog()
         ' ShowDialog returns a nullable Boolean, so a cancelled or closed picker yields no True
         ' and nothing is downloaded.
-        If __browseresult = True Then
-            Dim __location As String = __browser.FolderName
-            Dim __uri As String = "https://www.updates.example/"
+        If result = True Then
+            Dim strFolder As String = folderDialog.FolderName
+            Dim strBaseUrl As String = "https://www.updates.example/"
             ' Awaiting keeps the log entry and message until the file is written; if the download
             ' throws, both are skipped.
-            Await generic.DownloadFileAsync(__uri & "stingray/download/stingray-portable-upgrade.zip", __location & "/stingray-portable-upgrade.zip")
+            Await generic.DownloadFileAsync(strBaseUrl & "stingray/download/stingray-portable-upgrade.zip", strFolder & "/stingray-portable-upgrade.zip")
             generic.WriteToWebLog(Username, FromVersion, ToVersion, "Downloaded Portable Upgrade Zip")
-            generic.ShowMessageBox("Downloaded to " & __location)
+            generic.ShowMessageBox("Downloaded to " & strFolder)
         End If
     End Sub
 End Class
