@@ -234,8 +234,6 @@ Public Class epg_available_store
         Using httpClient As New HttpClient()
             Using response As HttpResponseMessage = Await httpClient.GetAsync(url, HttpCompletionOption.ResponseHeadersRead)
                 response.EnsureSuccessStatusCode()
-                Dim totalBytes = If(response.Content.Headers.ContentLength, -1L)
-                Dim bytesReceived As Long = 0
 
                 Using contentStream = Await response.Content.ReadAsStreamAsync()
                     ' The file is written beside the old one and replaces it only when complete.
@@ -248,7 +246,6 @@ Public Class epg_available_store
                             If bytesRead = 0 Then Exit Do
 
                             Await fileStream.WriteAsync(buffer, 0, bytesRead)
-                            bytesReceived += bytesRead
 
                         Loop
                     End Using

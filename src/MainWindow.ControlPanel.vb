@@ -108,8 +108,7 @@ Partial Public Class MainWindow
                 ' If we're popping out, disable the pop out button
                 If blnIsPoppingOut Then btnPopOut.IsEnabled = False
                 ' Move the mwCpanel to the fullscreen window's fsCPanel
-                Dim fsCPanelBorder As Border = fullscreenWindow.fsCPanel
-                fsCPanelBorder.Child = mwCpanel  ' Set the child of the fsCPanel to the mwCpanel
+                fullscreenWindow.fsCPanel.Child = mwCpanel  ' Set the child of the fsCPanel to the mwCpanel
                 ' Show the fullscreen window
                 fullscreenWindow.Show()
                 ' The overlay is opened after Show so it appears over the new fullscreen window.
@@ -117,13 +116,11 @@ Partial Public Class MainWindow
             Else
                 ' Exit fullscreen mode and rebind mwCpanel to mwCPanelHost
                 ' Detach mwCpanel from fsCPanel
-                Dim fsCPanelBorder As Border = fullscreenWindow.fsCPanel
-                fsCPanelBorder.Child = Nothing
+                fullscreenWindow.fsCPanel.Child = Nothing
 
                 ' Attach mwCpanel to mwCPanelHost
                 Dim mainWin = CType(Application.Current.MainWindow, MainWindow) ' Access main window
-                Dim mwCPanelHostBorder As Border = mainWin.mwCPanelHost
-                mwCPanelHostBorder.Child = mainWin.mwCpanel
+                mainWin.mwCPanelHost.Child = mainWin.mwCpanel
 
                 ' The handler is attached before Close so that it runs for this close.
                 AddHandler fullscreenWindow.Closed, Sub()

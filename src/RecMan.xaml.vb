@@ -232,13 +232,11 @@ Partial Public Class recman
     ''' </summary>
     Private Sub UpdateConcatFields()
         If dpStartRecording.SelectedDate.HasValue Then
-            Dim _txtStart As String = dpStartRecording.SelectedDate.Value.ToShortDateString()
-            ConcatStart = _txtStart & " " & StartTime
+            ConcatStart = dpStartRecording.SelectedDate.Value.ToShortDateString() & " " & StartTime
         End If
 
         If dpStopRecording.SelectedDate.HasValue Then
-            Dim _txtStop As String = dpStopRecording.SelectedDate.Value.ToShortDateString()
-            ConcatStop = _txtStop & " " & StopTime
+            ConcatStop = dpStopRecording.SelectedDate.Value.ToShortDateString() & " " & StopTime
         End If
     End Sub
     Private Function RoundTo5Minutes(ts As TimeSpan) As TimeSpan
@@ -709,8 +707,7 @@ Partial Public Class recman
     End Sub
 
     Private Sub TriggerEdit()
-        Dim _itemtoedit = dgScheduledRecordings.SelectedItem
-        EditEntry(_itemtoedit)
+        EditEntry(dgScheduledRecordings.SelectedItem)
     End Sub
 
     ''' <summary>

@@ -80,9 +80,9 @@ Public Class alertstore
     ''' elsewhere is picked up. The main window must be a MainWindow or the cast fails.
     ''' </summary>
     Public Sub RefreshUNAIcon()
-        Dim mainwin = CType(CType(Application.Current, Application).MainWindow, MainWindow)
+        Dim mainwin = CType(Application.Current.MainWindow, MainWindow)
         Dim intCount As Integer = 0
-        For Each alert As alert In alertstore.Instance.AlertList
+        For Each alert As alert In AlertList
             If alert.AlertRead = "N" Then intCount = intCount + 1
         Next
         intNumUnreadAlerts = intCount

@@ -42,8 +42,7 @@ Public Class castdevicelist
     End Sub
 
     Private Sub dgCastableDevices_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles dgCastableDevices.SelectionChanged
-        Dim strindex As String = dgCastableDevices.SelectedIndex
-        SelectedDeviceNumber = CInt(strindex)
+        SelectedDeviceNumber = dgCastableDevices.SelectedIndex
         ' Setting DialogResult closes the dialog, so the first selection is final.
         Me.DialogResult = True
     End Sub

@@ -239,19 +239,16 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
     End Sub
     Private Sub SetOrUnsetAttribute(chrAction, strCatId, chrAttribute)
         'Set or delete lock or Hide
-        'First set what we are looking for:
-        Dim strCatNumber = strCatId
-        Dim chrLookingFor = chrAttribute
 
         If chrAction = "R" Then
             'Remove
-            Dim itemToRemove = FavouritesStore.Instance.FaveList.FirstOrDefault(Function(f) f.optionId = strCatNumber And f.optionType = chrLookingFor)
+            Dim itemToRemove = FavouritesStore.Instance.FaveList.FirstOrDefault(Function(f) f.optionId = strCatId And f.optionType = chrAttribute)
             If itemToRemove IsNot Nothing Then
                 FavouritesStore.Instance.FaveList.Remove(itemToRemove)
             End If
         Else
             'Add
-            FavouritesStore.Instance.FaveList.Add(New favourites With {.optionId = strCatNumber, .optionType = chrLookingFor})
+            FavouritesStore.Instance.FaveList.Add(New favourites With {.optionId = strCatId, .optionType = chrAttribute})
         End If
     End Sub
 

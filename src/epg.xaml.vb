@@ -194,8 +194,8 @@ Partial Public Class epg
     ''' selected, or it shows a message and adds nothing.
     ''' </summary>
     Private Sub TryAddToSchedule()
-        Dim selchan As New channel
-        Dim selprog As New epg_programme
+        Dim selchan As channel
+        Dim selprog As epg_programme
         If dgEPGChannels.SelectedItems.Count = 1 Then
             selchan = TryCast(dgEPGChannels.SelectedItem, channel)
         Else
@@ -223,13 +223,11 @@ Partial Public Class epg
         ' Category and channel are prefilled only when exactly one is selected. Otherwise they
         ' keep the request's defaults.
         If dgEPGCategory.SelectedItems.Count = 1 Then
-            Dim CatObj As New Category
-            CatObj = TryCast(dgEPGCategory.SelectedItem, Category)
+            Dim CatObj As Category = TryCast(dgEPGCategory.SelectedItem, Category)
             manualRequest.CategoryID = CatObj.CategoryID
         End If
         If dgEPGChannels.SelectedItems.Count = 1 Then
-            Dim chanobj As New channel
-            chanobj = TryCast(dgEPGChannels.SelectedItem, channel)
+            Dim chanobj As channel = TryCast(dgEPGChannels.SelectedItem, channel)
             manualRequest.ChannelID = chanobj.StreamID
             manualRequest.ChannelName = chanobj.ChannelName
         End If
@@ -244,7 +242,6 @@ Partial Public Class epg
                 If thischan.EpgId IsNot Nothing Then
                     filteredChannels.Add(thischan)
                     If Not IsInFilteredCatlist(thischan.CategoryId) Then
-                        Dim onecat As New Category
                         For Each thisCat In mw.Categories
                             If thisCat.CategoryID = thischan.CategoryId Then
                                 filteredCategories.Add(thisCat)

@@ -159,8 +159,7 @@ Public Class epg_search
         ' With several programmes selected, the description and channel list keep the last single
         ' selection.
         If dgProgramming.SelectedItems.Count = 1 Then
-            Dim programme As New epg_programme
-            programme = TryCast(dgProgramming.SelectedItem, epg_programme)
+            Dim programme As epg_programme = TryCast(dgProgramming.SelectedItem, epg_programme)
             ProgrammeDescription = programme.ProgrammeDescription
             GetChannelsFromId(programme.EPGId)
             TriggerButtons()
@@ -221,21 +220,17 @@ Public Class epg_search
     End Sub
 
     Private Sub btnAddSchedule_Click(sender As Object, e As RoutedEventArgs) Handles btnAddSchedule.Click
-        Dim objSelectedItem As New channel
-        Dim objProgramme As New epg_programme
-
         If dgEPGChannels.SelectedItems.Count = 1 AndAlso dgProgramming.SelectedItems.Count = 1 Then
-            objSelectedItem = TryCast(dgEPGChannels.SelectedItem, channel)
-            objProgramme = TryCast(dgProgramming.SelectedItem, epg_programme)
+            Dim objSelectedItem As channel = TryCast(dgEPGChannels.SelectedItem, channel)
+            Dim objProgramme As epg_programme = TryCast(dgProgramming.SelectedItem, epg_programme)
             epgmodule.AttemptScheduleAdd(objProgramme, objSelectedItem)
         End If
     End Sub
 
     Private Sub btnGotoChannel_Click(sender As Object, e As RoutedEventArgs) Handles btnGotoChannel.Click
         If dgEPGChannels.SelectedItems.Count = 1 Then
-            Dim objSelectedItem As New channel
             Dim userprofile As userdetails = CType(Application.Current, Application).userprofile
-            objSelectedItem = TryCast(dgEPGChannels.SelectedItem, channel)
+            Dim objSelectedItem As channel = TryCast(dgEPGChannels.SelectedItem, channel)
             Dim strPlayUrl As String = generic.GeneratePlayUrl(mw.strAlphaURL, mw.bytOperatingMode, objSelectedItem.StreamID, userprofile.StreamType, "")
 
             mw.ConnectAndPlay(mw.streamData, strPlayUrl, objSelectedItem.ChannelName, objSelectedItem.StreamID, objSelectedItem.IsFavourite, Nothing, -1, objSelectedItem.EpgId, objSelectedItem.EpgType)

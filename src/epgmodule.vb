@@ -127,8 +127,7 @@ Module epgmodule
                 End If
             End Using
             ' sort by start_epoch
-            Dim lst = programmes.OrderBy(Function(p) p.StartEpoch).ToList
-            Return New ObservableCollection(Of epg_programme)(lst)
+            Return New ObservableCollection(Of epg_programme)(programmes.OrderBy(Function(p) p.StartEpoch))
 
         Catch ex As Exception
             ' return whatever was gathered, in start order
@@ -239,11 +238,7 @@ Module epgmodule
         ' datetime string should be in the following format:
         ' like this: "20250420202500"
 
-        Dim parsedDate As DateTime
-        Dim format As String = "yyyyMMddHHmmss"
-        parsedDate = DateTime.ParseExact(strDateTime, format, CultureInfo.InvariantCulture)
-
-        Return parsedDate
+        Return DateTime.ParseExact(strDateTime, "yyyyMMddHHmmss", CultureInfo.InvariantCulture)
     End Function
 
     Public Function SearchProgrammes(filePath As String, searchText As String, searchMode As EpgSearchMode) As ObservableCollection(Of epg_programme)
@@ -320,14 +315,12 @@ Module epgmodule
                 stream.Dispose()
             End If
         End Using
-        Dim lst = matchingProgrammes.OrderBy(Function(p) p.StartEpoch)
-        Return New ObservableCollection(Of epg_programme)(lst)
+        Return New ObservableCollection(Of epg_programme)(matchingProgrammes.OrderBy(Function(p) p.StartEpoch))
     End Function
 
     Public Function RemoveSeconds(originalDate As String) As String
         Dim dt As DateTime = DateTime.Parse(originalDate)
-        Dim strDate As String = dt.ToString("dd/MM/yyyy HH:mm")
-        Return strDate
+        Return dt.ToString("dd/MM/yyyy HH:mm")
     End Function
 
     Public Function SupportedChannel(strExternalChannel As String) As Boolean

@@ -85,8 +85,7 @@ Module generic
 
     Public Function TimeToUnixNotUTC(ByVal dteDate As Date) As String
         If dteDate.IsDaylightSavingTime Then dteDate = DateAdd(DateInterval.Hour, -1, dteDate)
-        Dim strReturn As String = DateDiff(DateInterval.Second, New Date(1970, 1, 1, 0, 0, 0), dteDate)
-        Return strReturn
+        Return DateDiff(DateInterval.Second, New Date(1970, 1, 1, 0, 0, 0), dteDate)
     End Function
 
     Public Function UnixToTimeUTC(strUnixTime As String) As DateTime
@@ -368,7 +367,6 @@ Module generic
                 MainWindow.blnPINEntered = True
                 Return True
             Else
-                x = Nothing
                 ShowMessageBox("Incorrect PIN")
                 Return False
             End If
@@ -409,8 +407,7 @@ Module generic
             Dim hashBytes As Byte() = sha256.ComputeHash(bytes)
 
             ' Use the first 4 bytes of the hash to create an integer
-            Dim hashInt As Integer = BitConverter.ToInt32(hashBytes, 0)
-            Return hashInt
+            Return BitConverter.ToInt32(hashBytes, 0)
         End Using
     End Function
 
@@ -465,9 +462,7 @@ Module generic
 
         If blnReturn Then
             If Not chanMan.selectedBookmark Is Nothing Then
-                Dim strDisplayUrl As String
-                strDisplayUrl = GeneratePlayUrl(MainWindow.strAlphaURL, MainWindow.bytOperatingMode, chanMan.selectedBookmark.bmStreamID, "", chanMan.selectedBookmark.bmContainerExtension)
-                main.ConnectAndPlay(MainWindow.streamData, strDisplayUrl, chanMan.selectedBookmark.bmName, chanMan.selectedBookmark.bmStreamID, False, chanMan.selectedBookmark.bmContainerExtension, chanMan.selectedBookmark.bmOrigPosition, Nothing, Nothing)
+                main.ConnectAndPlay(MainWindow.streamData, GeneratePlayUrl(MainWindow.strAlphaURL, MainWindow.bytOperatingMode, chanMan.selectedBookmark.bmStreamID, "", chanMan.selectedBookmark.bmContainerExtension), chanMan.selectedBookmark.bmName, chanMan.selectedBookmark.bmStreamID, False, chanMan.selectedBookmark.bmContainerExtension, chanMan.selectedBookmark.bmOrigPosition, Nothing, Nothing)
             Else
                 If bytOpMode = 2 Then
                     If Not chanMan.Ourshow Is Nothing Then
@@ -517,10 +512,8 @@ Module generic
 
     Public Function GetUnfilteredTVCategories()
         Dim main = CType(Application.Current.MainWindow, MainWindow)
-        Dim lstCategories As List(Of Category)
         Dim strCats = System.IO.File.ReadAllText(MainWindow.strDataPath & "1-cat")
-        lstCategories = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Category))(strCats)
-        Return lstCategories
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Category))(strCats)
     End Function
 
     Public Function GetChannelIndex(strStreamId As String) As Integer
@@ -749,8 +742,7 @@ Module generic
                 client.Timeout = TimeSpan.FromMinutes(5)
                 Dim response As HttpResponseMessage = Await client.GetAsync(url)
                 response.EnsureSuccessStatusCode()
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                Return responseBody
+                Return Await response.Content.ReadAsStringAsync()
             End Using
         Catch ex As Exception
             Return Nothing
@@ -758,8 +750,7 @@ Module generic
     End Function
 
     Public Async Function GetData(url As String) As Task(Of String)
-        Dim returnstring = Await GetWebRequestAsync(url)
-        Return returnstring
+        Return Await GetWebRequestAsync(url)
     End Function
 
     Public Async Sub MakeWebCall(url As String)
@@ -797,15 +788,13 @@ Module generic
         Dim strSeriesData = Await GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.username & "&password=" & profile.password & "&action=get_series_info&series_id=" & strSeriesId)
         ' A failed request gives no data, and the series explorer then opens with no seasons.
         If strSeriesData Is Nothing Then Return Nothing
-        Dim ourShow = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ShowData)(strSeriesData)
-        Return ourShow
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of ShowData)(strSeriesData)
 
     End Function
 
     Public Async Function GetExtraMovieData(strMovieId As String) As Task(Of String)
 
-        Dim strMovieInfo As String = Await GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.username & "&password=" & profile.password & "&action=get_vod_info&vod_id=" & strMovieId)
-        Return strMovieInfo
+        Return Await GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.username & "&password=" & profile.password & "&action=get_vod_info&vod_id=" & strMovieId)
 
     End Function
 
@@ -817,7 +806,6 @@ Module generic
 
         appPath = appPath.TrimEnd("\"c)
         Dim psi As New ProcessStartInfo()
-        Dim theProcess As New Process()
 
         Dim strArgs As String = username & " " & """" & appPath & """" & " " & FromVer & " " & ToVer
 
@@ -837,8 +825,6 @@ Module generic
         Using client As New HttpClient()
             Using response = Await client.GetAsync(url, HttpCompletionOption.ResponseHeadersRead)
                 response.EnsureSuccessStatusCode()
-                Dim totalBytes As Long = response.Content.Headers.ContentLength.GetValueOrDefault(-1)
-                Dim readBytes As Long = 0
 
                 Using contentStream = Await response.Content.ReadAsStreamAsync()
                     ' The file is written beside the old one and replaces it only when complete.
@@ -849,7 +835,6 @@ Module generic
                             bytesRead = Await contentStream.ReadAsync(buffer, 0, buffer.Length)
                             If bytesRead = 0 Then Exit Do
                             Await fileStream.WriteAsync(buffer, 0, bytesRead)
-                            readBytes += bytesRead
                         Loop
                     End Using
                 End Using

@@ -106,8 +106,7 @@ Public Class multiview
         ' channels then.
         If sourceDatagrid.SelectedItems.Count = 1 Then
 
-            Dim _selectedCat As New Category
-            _selectedCat = TryCast(sourceDatagrid.SelectedItem, Category)
+            Dim _selectedCat As Category = TryCast(sourceDatagrid.SelectedItem, Category)
 
             mw.PopulateChannelList(1, _selectedCat.CategoryID, _selectedCat.CategoryAttribute, targetDatagrid, Nothing)
 
@@ -166,8 +165,7 @@ Public Class multiview
             Else
                 _selectedChannel.StreamID = alreadyPlaying
             End If
-            Dim strPlayUrl As String = GeneratePlayUrl(mw.strAlphaURL, 1, _selectedChannel.StreamID, profile.StreamType, "")
-            Dim _media As New Media(mw.LibVLC, New Uri(strPlayUrl))
+            Dim _media As New Media(mw.LibVLC, New Uri(GeneratePlayUrl(mw.strAlphaURL, 1, _selectedChannel.StreamID, profile.StreamType, "")))
             targetPlayer.Play(_media)
             _media.Dispose()
             sourceGrid.Visibility = Visibility.Collapsed

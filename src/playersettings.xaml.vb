@@ -46,12 +46,10 @@ Public Class playersettings
             ' preselect the active ones (optional)
             Dim currentAudioId = ourPlayer.AudioTrack
             ' If no track matches, this gives Nothing and the grid is left unselected.
-            Dim selectedAudio = AudioTracks.FirstOrDefault(Function(s) s.Id = currentAudioId)
-            dgAudioTracks.SelectedItem = selectedAudio
+            dgAudioTracks.SelectedItem = AudioTracks.FirstOrDefault(Function(s) s.Id = currentAudioId)
 
             Dim currentSpu = ourPlayer.Spu
-            Dim selectedSub = Subtitles.FirstOrDefault(Function(s) s.Id = currentSpu)
-            dgSubtitles.SelectedItem = selectedSub
+            dgSubtitles.SelectedItem = Subtitles.FirstOrDefault(Function(s) s.Id = currentSpu)
             If Subtitles.Count = 0 Then
                 btnSelectSubtitle.IsEnabled = False
             End If

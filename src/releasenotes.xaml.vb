@@ -60,12 +60,10 @@ Public Class releasenotes
 
             ' Compared as Version, not text, so 1.10 ranks above 1.9; entries newer than the
             ' installed version are dropped.
-            Dim filtered = allEntries.
+            Return allEntries.
                 Where(Function(x) New Version(x.Version) <= currentVersion).
                 OrderByDescending(Function(x) New Version(x.Version)).
                 ToList()
-
-            Return filtered
         End Using
     End Function
 

@@ -80,8 +80,7 @@ Public Class settings
         openFolderDialog.Title = "Select a folder"
         openFolderDialog.InitialDirectory = "c:\"
         If openFolderDialog.ShowDialog() = True Then
-            Dim selectedFolder As String = openFolderDialog.FolderName.ToLower
-            _profile.RecordingFolder = selectedFolder
+            _profile.RecordingFolder = openFolderDialog.FolderName.ToLower
         End If
     End Sub
 

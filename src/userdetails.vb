@@ -326,7 +326,7 @@ Public Class userdetails
             If RecordingFolder.Length >= 3 AndAlso Drive.Name = RecordingFolder.Substring(0, 3).ToUpper Then
                 ' The division is in binary gigabytes: 53687091200 bytes / 1024 / 1024 / 1024 =
                 ' 50, shown as "50.00 GB". The "n2" format uses the current culture's separators.
-                RecordFolderFreeDriveSpace = (Drive.AvailableFreeSpace / 1024 / 1024 / 1024).ToString("n2").ToString & " GB"
+                RecordFolderFreeDriveSpace = (Drive.AvailableFreeSpace / 1024 / 1024 / 1024).ToString("n2") & " GB"
                 Exit Sub
             End If
         Next
