@@ -56,21 +56,21 @@ Partial Public Class MainWindow
         ' own size.
         Select Case bytOpMode
 
-            Case 1 '1 = Live TV
+            Case OperatingModes.Channels
                 If blnSearchResults = False Then
                     dgDatagrid.Columns(0).Header = "Channels (" & dgDatagrid.Items.Count.ToString & ")"
                 Else
                     dgDatagrid.Columns(0).Header = "Search Results: Channels (" & dgDatagrid.Items.Count.ToString & ")"
                 End If
 
-            Case 2 '2 = TV Series
+            Case OperatingModes.Series
                 If blnSearchResults = False Then
                     dgDatagrid.Columns(0).Header = "TV Shows (" & dgDatagrid.Items.Count.ToString & ")"
                 Else
                     dgDatagrid.Columns(0).Header = "Search Results: TV Shows (" & dgDatagrid.Items.Count.ToString & ")"
                 End If
 
-            Case 3 '3 = Movie
+            Case OperatingModes.Movies
                 If blnSearchResults = False Then
                     dgDatagrid.Columns(0).Header = "Movies (" & dgDatagrid.Items.Count.ToString & ")"
                 Else
@@ -224,13 +224,13 @@ Partial Public Class MainWindow
         ' current mode, objItem stays Nothing and the previous ContextMenu is left in place.
         Select Case bytOperatingMode
 
-            Case 1 '1 = Live TV
+            Case OperatingModes.Channels
                 objItem = TryCast(dgChannels.SelectedItem, channel)
 
-            Case 2 '2 = TV Series
+            Case OperatingModes.Series
                 objItem = TryCast(dgChannels.SelectedItem, tvshow)
 
-            Case 3 '3 = Movie
+            Case OperatingModes.Movies
                 objItem = TryCast(dgChannels.SelectedItem, movie)
 
         End Select
@@ -263,7 +263,7 @@ Partial Public Class MainWindow
 
             Select Case bytOperatingMode
 
-                Case 1 '1 = Live TV
+                Case OperatingModes.Channels
 
                     'Is the selected Channel Already Playing?
                     Dim blnIsAlreadyConnected As Boolean
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
                     AddHandler manualCaptureOption.Click, AddressOf portalWrapper.ManualRecording
                     contextMenu.Items.Add(manualCaptureOption)
 
-                Case 2 '2 = TV Series
+                Case OperatingModes.Series
 
                     ' Add Watchlist Item options
                     If isOnWatchlist(objItem.SeriesID, bytOperatingMode) = True Then
@@ -356,7 +356,7 @@ Partial Public Class MainWindow
                     AddHandler ChannelCategoryItem.Click, AddressOf DisplayMessage_TVSeries
                     contextMenu.Items.Add(ChannelCategoryItem)
 
-                Case 3 '3 = Movie
+                Case OperatingModes.Movies
 
                     ' Add Watchlist Item options
                     If isOnWatchlist(objItem.MovieId, bytOperatingMode) = True Then
@@ -447,7 +447,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function isOnWatchlist(strSeriesOrMovieId As String, bytOpMode As Byte) As Boolean
 
-        If bytOpMode = 2 Then
+        If bytOpMode = OperatingModes.Series Then
             ' Look for the tvshow on the watchlist
             If TvShows.FirstOrDefault(Function(m) m.SeriesID = strSeriesOrMovieId AndAlso m.OnWatchlist) Is Nothing Then
                 Return False

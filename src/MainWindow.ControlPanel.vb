@@ -268,7 +268,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub btnTVSeries_Click(sender As Object, e As RoutedEventArgs) Handles btnTVSeries.Click
-        If profile.AlphaConnected Then SetOperatingMode(2)
+        If profile.AlphaConnected Then SetOperatingMode(OperatingModes.Series)
     End Sub
 
     Private Sub pbrProgressBar_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles pbrProgressBar.MouseDown
@@ -282,7 +282,7 @@ Partial Public Class MainWindow
     Private Sub ChangeProgress(bar As ProgressBar, e As MouseEventArgs)
         ' Seeking is ignored in live mode (1) unless a recording is playing. Player.Position takes
         ' a fraction of the media length, so a click at x=150 on a 600-wide bar seeks to 0.25.
-        If e.LeftButton = MouseButtonState.Pressed AndAlso playingTimer.IsEnabled AndAlso (bytOperatingMode <> 1 Or blnPlayingRecording) Then   ' User is playing Live so ignore. For all other operating modes carry on...
+        If e.LeftButton = MouseButtonState.Pressed AndAlso playingTimer.IsEnabled AndAlso (bytOperatingMode <> OperatingModes.Channels Or blnPlayingRecording) Then   ' User is playing Live so ignore. For all other operating modes carry on...
             Dim position As Point = e.GetPosition(pbrProgressBar)
             Dim percentage As Double = position.X / pbrProgressBar.ActualWidth
             Player.Position = percentage
@@ -301,7 +301,7 @@ Partial Public Class MainWindow
         Dim strNowPlayingDescription As String, intStingrayId As Integer
         ' Bookmarks are only taken for series and VOD (modes 2 and 3) while a stream, and not a
         ' recording, is playing.
-        If playingTimer.IsEnabled AndAlso bytOperatingMode > 1 AndAlso Not blnPlayingRecording Then
+        If playingTimer.IsEnabled AndAlso bytOperatingMode > OperatingModes.Channels AndAlso Not blnPlayingRecording Then
             strNowPlayingDescription = streamData.nowPlaying
             ' Names longer than 200 characters are cut to their first 199. For example, a
             ' 250-character title is stored as 199 characters.
@@ -340,7 +340,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub btnVOD_Click(sender As Object, e As RoutedEventArgs) Handles btnVOD.Click
-        If profile.AlphaConnected Then SetOperatingMode(3)
+        If profile.AlphaConnected Then SetOperatingMode(OperatingModes.Movies)
     End Sub
 
     Private Sub imgPlaylist_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles imgPlaylist.MouseLeftButtonUp
@@ -356,7 +356,7 @@ Partial Public Class MainWindow
             intPlaylistId = scrPlaylist.selectedplaylistitem.PlaylistPlayId
             strPlaylistStreamId = scrPlaylist.selectedplaylistitem.SeriesOrMovieId
             Select Case bytOperatingMode
-                Case 2, 3
+                Case OperatingModes.Series, OperatingModes.Movies
                     strPlayURL = generic.GeneratePlayUrl(strAlphaURL, bytOperatingMode, scrPlaylist.selectedplaylistitem.SeriesOrMovieId, "", scrPlaylist.selectedplaylistitem.ContainerExtension)
                     ConnectAndPlay(streamData, strPlayURL, scrPlaylist.selectedplaylistitem.PlaylistDescription, scrPlaylist.selectedplaylistitem.SeriesOrMovieId, False, scrPlaylist.selectedplaylistitem.ContainerExtension, -1, Nothing, Nothing)
             End Select

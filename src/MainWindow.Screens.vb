@@ -179,7 +179,7 @@ Partial Public Class MainWindow
 
         ' Only mode 0 is switched to mode 2. Any other mode is left as it is.
         If bytOperatingMode = 0 Then
-            SetOperatingMode(2)
+            SetOperatingMode(OperatingModes.Series)
         End If
 
         ' The string must be an absolute path or URI, because the Uri constructor throws on a

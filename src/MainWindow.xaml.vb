@@ -54,7 +54,7 @@ Partial Public Class MainWindow
                     btnVolumeToggle.IsEnabled = True
 
 
-                Case 1
+                Case OperatingModes.Channels
 
                     'Case 1 means we are operating in Live TV Mode
 
@@ -127,9 +127,9 @@ Partial Public Class MainWindow
                     imgPlaylist.Visibility = Visibility.Hidden
 
                     'Reset (and repopulate) the category datagrid
-                    PopulateCategory(1, dgCategory, Nothing)
+                    PopulateCategory(OperatingModes.Channels, dgCategory, Nothing)
 
-                Case 2
+                Case OperatingModes.Series
 
                     'Case 2 means that we are back to Play back TV mode
 
@@ -200,9 +200,9 @@ Partial Public Class MainWindow
                     SetPlaylistUNAIcon(bytMode)
 
                     'Reset (and repopulate) the category datagrid
-                    PopulateCategory(2, dgCategory, Nothing)
+                    PopulateCategory(OperatingModes.Series, dgCategory, Nothing)
 
-                Case 3
+                Case OperatingModes.Movies
 
                     'If the player is running then make sure it is stopped
                     If playingTimer.IsEnabled = True Then
@@ -271,7 +271,7 @@ Partial Public Class MainWindow
                     SetPlaylistUNAIcon(bytMode)
 
                     'Reset (and repopulate) the category datagrid
-                    PopulateCategory(3, dgCategory, Nothing)
+                    PopulateCategory(OperatingModes.Movies, dgCategory, Nothing)
             End Select
 
             bytOperatingMode = bytMode
@@ -397,7 +397,7 @@ Partial Public Class MainWindow
     Private Sub btnLiveTV_Click(sender As Object, e As RoutedEventArgs) Handles btnLiveTV.Click
 
         If profile.AlphaConnected Then
-            SetOperatingMode(1)
+            SetOperatingMode(OperatingModes.Channels)
         End If
 
     End Sub
@@ -420,7 +420,7 @@ Partial Public Class MainWindow
             'Filter the hidden categories here
             Select Case bytMode
 
-                Case 1
+                Case OperatingModes.Channels
 
                     'Mark any Category that is Hidden and set the flag on the favourites bar icon, 
                     'Mark any Category that is Locked
@@ -493,7 +493,7 @@ Partial Public Class MainWindow
 
                     epg_mapping_store.Instance.InjectMappings()
 
-                Case 2, 3
+                Case OperatingModes.Series, OperatingModes.Movies
 
                     'TV Show or Movie Mode
 
@@ -506,7 +506,7 @@ Partial Public Class MainWindow
 
                     Select Case bytMode
 
-                        Case 2
+                        Case OperatingModes.Series
 
                             TvShows = JsonConvert.DeserializeObject(Of List(Of tvshow))(strJson)
 
@@ -524,7 +524,7 @@ Partial Public Class MainWindow
                             Next
 
 
-                        Case 3
+                        Case OperatingModes.Movies
                             Movies = JsonConvert.DeserializeObject(Of List(Of movie))(strJson).Where(Function(m) Not String.IsNullOrEmpty(m.MovieName)).ToList()
 
                             'Set any watchlists that exist
@@ -557,10 +557,10 @@ Partial Public Class MainWindow
 
             Select Case bytMode
 
-                Case 1
+                Case OperatingModes.Channels
                     dgDatagrid.Columns(0).Header = "Categories" & " (" & dgDatagrid.Items.Count.ToString & ")"
 
-                Case 2, 3
+                Case OperatingModes.Series, OperatingModes.Movies
                     dgDatagrid.Columns(0).Header = "Genres" & " (" & dgDatagrid.Items.Count.ToString & ")"
 
             End Select
@@ -578,7 +578,7 @@ Partial Public Class MainWindow
 
         Select Case bytMode
 
-            Case 1
+            Case OperatingModes.Channels
 
                 'Live tv mode
                 With Me
@@ -640,7 +640,7 @@ Partial Public Class MainWindow
 
                 End With
 
-            Case 2
+            Case OperatingModes.Series
 
                 'TV Show mode
                 If strCategoryId = "0000" Then
@@ -664,7 +664,7 @@ Partial Public Class MainWindow
                 UpdateChannelListCount(bytOperatingMode, dgDatagrid, False)
 
 
-            Case 3
+            Case OperatingModes.Movies
 
                 'Movie mode
                 If strCategoryId = "0000" Then

@@ -684,7 +684,7 @@ Partial Public Class recman
         dgEditChannels.UnselectAll()
         ' The main window's overlay is hidden while the search dialog is open, then restored to
         ' its earlier state.
-        Dim s As New search(1, dgEditChannels, mw.blnHiddenCheckboxState, mw.blnLockedCheckboxState)
+        Dim s As New search(OperatingModes.Channels, dgEditChannels, mw.blnHiddenCheckboxState, mw.blnLockedCheckboxState)
         Dim wasOpen As Boolean = mw.OverlayPopup.IsOpen
         mw.OverlayPopup.IsOpen = False
         s.ShowDialog()

@@ -96,7 +96,7 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         profile = _profile
         strSelectedCat = _selectedCategory
         DataContext = Me
-        If bytOpMode = 1 Then
+        If bytOpMode = OperatingModes.Channels Then
             tabFaveLockHide.IsSelected = True
             tabBookmarkWatchlist.IsEnabled = False
             mw.PopulateCategory(bytOpMode, dgCMCategory)
@@ -410,7 +410,7 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
         Return TimeSpan.FromMilliseconds(Double.Parse(strPos, CultureInfo.InvariantCulture)).ToString("hh\:mm\:ss")
     End Function
     Private Function GetLongNameVodOrSeries(bytOpMode As Byte) As String
-        If bytOpMode = 2 Then
+        If bytOpMode = OperatingModes.Series Then
             Return "Series"
         Else
             Return "Movie"
@@ -552,7 +552,7 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
     End Sub
     Private Sub GotoWatchlistItem(bytOpMode As Byte)
         'Tells the main window to GO TO THAT WATCHLIST ITEM
-        If bytOpMode = 2 Then
+        If bytOpMode = OperatingModes.Series Then
             'SERIES:
             For i = 0 To mw.TvShows.count - 1
                 If mw.TvShows(i).SeriesID = dgWatchlist.SelectedItem.wlId Then
@@ -627,7 +627,7 @@ Partial Public Class channelmanager : Inherits Window : Implements INotifyProper
 
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs)
         'If we have more hidden items, then hide the UNAVAILABLE on the Category Manager:
-        If bytOpMode = 1 Then
+        If bytOpMode = OperatingModes.Channels Then
             If FavouritesStore.Instance.FaveList.Count = 0 Then
                 'Hide if we have no hidden items:
                 mw.ShowOrHideHiddenUNA(False)

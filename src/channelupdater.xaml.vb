@@ -92,11 +92,11 @@ Public Class channelupdater
             StatusText = "Getting LIVE TV"
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_live_categories")
 
-            WriteOutFile(strData, 1, "cat")
+            WriteOutFile(strData, OperatingModes.Channels, "cat")
 
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_live_streams")
 
-            WriteOutFile(strData, 1, "str")
+            WriteOutFile(strData, OperatingModes.Channels, "str")
 
             ' Progress counts finished sections, matching the bar's Maximum of 3.
             pbProgressBar.Value = 1
@@ -105,20 +105,20 @@ Public Class channelupdater
             'get user catchup TV series
             StatusText = "Getting VOD Series"
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_series_categories")
-            WriteOutFile(strData, 2, "cat")
+            WriteOutFile(strData, OperatingModes.Series, "cat")
 
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_series")
-            WriteOutFile(strData, 2, "str")
+            WriteOutFile(strData, OperatingModes.Series, "str")
 
             pbProgressBar.Value = 2
 
             'get user VOD movies
             StatusText = "Getting VOD Movies"
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_vod_categories")
-            WriteOutFile(strData, 3, "cat")
+            WriteOutFile(strData, OperatingModes.Movies, "cat")
 
             strData = Await generic.GetData(MainWindow.strAlphaURL & "player_api.php?username=" & profile.Username & "&password=" & profile.Password & "&action=get_vod_streams")
-            WriteOutFile(strData, 3, "str")
+            WriteOutFile(strData, OperatingModes.Movies, "str")
 
             pbProgressBar.Value = 3
 

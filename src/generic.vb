@@ -458,13 +458,13 @@ Module generic
         main.OverlayPopup.IsOpen = wasOpen
         AnotherScreenOpen = False
 
-        If bytOpMode = 1 Then main.PopulateCategory(bytOpMode, main.dgCategory, Nothing)
+        If bytOpMode = OperatingModes.Channels Then main.PopulateCategory(bytOpMode, main.dgCategory, Nothing)
 
         If blnReturn Then
             If Not chanMan.selectedBookmark Is Nothing Then
                 main.ConnectAndPlay(MainWindow.streamData, GeneratePlayUrl(MainWindow.strAlphaURL, MainWindow.bytOperatingMode, chanMan.selectedBookmark.bmStreamID, "", chanMan.selectedBookmark.bmContainerExtension), chanMan.selectedBookmark.bmName, chanMan.selectedBookmark.bmStreamID, False, chanMan.selectedBookmark.bmContainerExtension, chanMan.selectedBookmark.bmOrigPosition, Nothing, Nothing)
             Else
-                If bytOpMode = 2 Then
+                If bytOpMode = OperatingModes.Series Then
                     If Not chanMan.Ourshow Is Nothing Then
                         main.ShowSeriesExplorer(chanMan.Ourshow)
                     Else

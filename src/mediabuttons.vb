@@ -100,13 +100,13 @@ Module mediabuttons
     Public Sub FastForwardPressed()
         ' Seeking applies only when bytOperatingMode is above 1 or a recording is playing.
         ' Player.Time is in milliseconds, so 10000 is a 10 second jump.
-        If MainWindow.bytOperatingMode > 1 Or mainWin.blnPlayingRecording Then
+        If MainWindow.bytOperatingMode > OperatingModes.Channels Or mainWin.blnPlayingRecording Then
             mainWin.Player.Time = mainWin.Player.Time + 10000
         End If
     End Sub
 
     Public Sub RewindPressed()
-        If MainWindow.bytOperatingMode > 1 Or mainWin.blnPlayingRecording Then
+        If MainWindow.bytOperatingMode > OperatingModes.Channels Or mainWin.blnPlayingRecording Then
             ' Clamps at the start. At 4000 ms a rewind goes to 0 instead of to -6000.
             If mainWin.Player.Time > 10000 Then
                 mainWin.Player.Time = mainWin.Player.Time - 10000

@@ -34,7 +34,7 @@ Public Class playersettings
 
         ' At 0 or 1, no track lists are built: Subtitles and AudioTracks stay Nothing and both
         ' select buttons are disabled.
-        If bytOpMode > 1 Then
+        If bytOpMode > OperatingModes.Channels Then
             Subtitles = New ObservableCollection(Of SubtitleInfo)(
               _ourPlayer.SpuDescription.Select(Function(t) New SubtitleInfo With {.Id = t.Id, .Name = t.Name})
             )

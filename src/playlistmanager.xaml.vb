@@ -50,9 +50,9 @@ Public Class playlistmanager
         Dim strPlaylistType As String
 
         Select Case bytOpMode
-            Case 2
+            Case OperatingModes.Series
                 strPlaylistType = "TV Series"
-            Case 3
+            Case OperatingModes.Movies
                 strPlaylistType = "Movie"
         End Select
 

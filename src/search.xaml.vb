@@ -46,7 +46,7 @@ Public Class search
 
         ' Hidden and locked filtering exists only for channels, so the options group is disabled
         ' and its checkboxes are never initialised in other modes.
-        If bytOpMode > 1 Then
+        If bytOpMode > OperatingModes.Channels Then
             gbGroupbox.IsEnabled = False
         Else
             gbGroupbox.IsEnabled = True
@@ -73,11 +73,11 @@ Public Class search
 
         Dim strFullName As String
         Select Case bytOpMode
-            Case 1
+            Case OperatingModes.Channels
                 strFullName = "Live TV Channels"
-            Case 2
+            Case OperatingModes.Series
                 strFullName = "TV Shows"
-            Case 3
+            Case OperatingModes.Movies
                 strFullName = "Movies"
         End Select
         Return strFullName
@@ -119,7 +119,7 @@ Public Class search
 
         Select Case bytOpMode
 
-            Case 1
+            Case OperatingModes.Channels
 
                 '' Edge case - blnCheckBoxChecked could be Nothing??
                 '' Hence conversion to Boolean
@@ -181,7 +181,7 @@ Public Class search
                 '' Close the form
                 Close()
 
-            Case 2
+            Case OperatingModes.Series
 
                 Dim lstMatchingTvShows As New List(Of tvshow)
 
@@ -215,7 +215,7 @@ Public Class search
                 '' Close the form
                 Close()
 
-            Case 3
+            Case OperatingModes.Movies
 
                 Dim lstMatchingMovies As New List(Of movie)
 
@@ -346,7 +346,7 @@ Public Class search
 
         '' Return the search checkboxes to the same state as 
         '' the main window
-        If bytOpMode = 1 Then
+        If bytOpMode = OperatingModes.Channels Then
             mw.blnHiddenCheckboxState = cbIncludeHidden.IsChecked
             mw.blnLockedCheckboxState = cbIncludeLocked.IsChecked
         End If

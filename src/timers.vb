@@ -66,7 +66,7 @@ Module timers
             ' Duration, progress bar range and subtitle choice apply only when
             ' bytOperatingMode is above 1. Duration is in milliseconds, so 5400000 shows as
             ' 01:30:00.
-            If MainWindow.bytOperatingMode > 1 Then
+            If MainWindow.bytOperatingMode > OperatingModes.Channels Then
                 Dim totalDuration As TimeSpan = TimeSpan.FromMilliseconds(mainWin.Player.Media.Duration)
                 mainWin.lblTotalRunningTime.Text = String.Format("{0:00}", totalDuration.Hours) _
                     & ":" & String.Format("{0:00}", totalDuration.Minutes) _
@@ -123,7 +123,7 @@ Module timers
                 ' range.
                 If Not Convert.ToInt32(mainWin.Player.Time) > mainWin.pbrProgressBar.Maximum Then
                     If Convert.ToInt32(mainWin.Player.Time) > 0 Then
-                        If MainWindow.bytOperatingMode > 1 Or mainWin.blnPlayingRecording Then
+                        If MainWindow.bytOperatingMode > OperatingModes.Channels Or mainWin.blnPlayingRecording Then
                             mainWin.pbrProgressBar.Value = Convert.ToInt32(mainWin.Player.Time)
                         End If
                     End If
@@ -159,13 +159,13 @@ Module timers
             MainWindow.streamData.streamBitRate = (mainWin.Player.Media.Statistics.InputBitrate * 8%).ToString("F2")
 
             ' The favourite icon shows only when bytOperatingMode is 1.
-            If MainWindow.bytOperatingMode = 1 AndAlso MainWindow.streamData.isFavourite Then
+            If MainWindow.bytOperatingMode = OperatingModes.Channels AndAlso MainWindow.streamData.isFavourite Then
                 mainWin.imgFavouriteChannel.Visibility = Visibility.Visible
             Else
                 mainWin.imgFavouriteChannel.Visibility = Visibility.Hidden
             End If
 
-            If MainWindow.bytOperatingMode > 1 Or mainWin.blnPlayingRecording Then
+            If MainWindow.bytOperatingMode > OperatingModes.Channels Or mainWin.blnPlayingRecording Then
                 If mainWin.Player.Media IsNot Nothing And Not Convert.ToInt32(mainWin.Player.Time) > mainWin.pbrProgressBar.Maximum And Convert.ToInt32(mainWin.Player.Time) > 0 Then
                     mainWin.pbrProgressBar.Value = Convert.ToInt32(mainWin.Player.Time)
                 End If
@@ -249,7 +249,7 @@ Module timers
         Dim profile As userdetails = DirectCast(Application.Current, Application).userprofile
         Dim mainWin As MainWindow = TryCast(Application.Current.MainWindow, MainWindow)
         If profile.AlphaConnected Then profile.GetActiveConnections(False)
-        If MainWindow.bytOperatingMode = 1 Then
+        If MainWindow.bytOperatingMode = OperatingModes.Channels Then
             If mainWin.Player.IsPlaying Then
                 generic.GetNowNext(MainWindow.streamData.epgId, MainWindow.streamData.epgType, False, MainWindow.streamData)
             End If
