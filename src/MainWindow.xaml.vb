@@ -102,7 +102,7 @@ Partial Public Class MainWindow
                     pbrProgressBar.Value = 0
 
                     'Only display the multiview button if more than one connection is allowed
-                    'The actual number of allowable channels is set manually on the xaml of the btnMuliview grid
+                    'The actual number of allowable channels is set manually on the xaml of the btnMultiview grid
                     If profile.SubMaxConnections > 1 Then
                         btnMultiview.Visibility = Visibility.Visible
                         btnMultiview.ToolTip = "Multiview"

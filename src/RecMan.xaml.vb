@@ -21,7 +21,7 @@ Partial Public Class recman
     Inherits Window
     Implements INotifyPropertyChanged
 
-#Region "Clases"
+#Region "Classes"
 
     ''' <summary>
     ''' Only Duration raises change notification, because it is filled in after the row is already
@@ -246,13 +246,13 @@ Partial Public Class recman
 
 #End Region
 
-#Region "DataGrid1"
+#Region "Scheduled recordings grid"
     Private Sub dgScheduledRecordings_MouseRightButtonUp(sender As Object, e As MouseButtonEventArgs) Handles dgScheduledRecordings.MouseRightButtonUp
         dgScheduledRecordings.UnselectAll()
     End Sub
 #End Region
 
-#Region "DataGrid2"
+#Region "Recorded files grid"
     Private Sub LoadFiles(folderPath As String)
         Files.Clear()
 
@@ -331,7 +331,7 @@ Partial Public Class recman
 
 #End Region
 
-#Region "DataGrid1"
+#Region "Scheduled recordings grid"
     ''' <summary>
     ''' Delete works on any number of rows. Edit is enabled for exactly one row, because EditEntry
     ''' takes a single item.
@@ -395,7 +395,7 @@ Partial Public Class recman
     End Sub
 #End Region
 
-#Region "DataGrid2"
+#Region "Recorded files grid"
     Private Sub DataGrid_MouseRightButtonUp(sender As Object, e As MouseButtonEventArgs)
         dgFilelist.UnselectAll()
     End Sub

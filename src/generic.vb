@@ -140,7 +140,7 @@ Module generic
     End Function
 
     Public Function SeriesOrVod(ByVal bytOpType As Byte) As Char
-        If bytOpType = 2 Then
+        If bytOpType = OperatingModes.Series Then
             Return "S"c
         Else
             Return "V"c

@@ -121,7 +121,7 @@ Public Class search
 
             Case OperatingModes.Channels
 
-                '' Edge case - blnCheckBoxChecked could be Nothing??
+                '' Edge case - IsChecked could be Nothing??
                 '' Hence conversion to Boolean
                 Dim blnIncludeHidden As Boolean = cbIncludeHidden.IsChecked
                 ' IsChecked is a nullable Boolean; an indeterminate state converts to False.

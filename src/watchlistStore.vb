@@ -7,7 +7,7 @@ Public Class watchlist
     <JsonProperty("streamid")>
     Public Property SeriesOrMovieId As String
     <JsonProperty("watchtype")>
-    Public Property WatchType As Char 's = series  m = movie
+    Public Property WatchType As Char 'S = series  V = movie
     <JsonProperty("watchname")>
     Public Property WatchName As String
 
