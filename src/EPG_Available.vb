@@ -230,29 +230,11 @@ Public Class epg_available_store
 
     End Sub
 
-    Public Async Function DownloadFileAsync(url As String, destination As String) As Task
-        Using httpClient As New HttpClient()
-            Using response As HttpResponseMessage = Await httpClient.GetAsync(url, HttpCompletionOption.ResponseHeadersRead)
-                response.EnsureSuccessStatusCode()
-
-                Using contentStream = Await response.Content.ReadAsStreamAsync()
-                    ' The file is written beside the old one and replaces it only when complete.
-                    Using fileStream = File.Create(destination & ".part")
-                        Dim buffer As Byte() = New Byte(8191) {}
-                        Dim bytesRead As Int32
-
-                        Do
-                            bytesRead = Await contentStream.ReadAsync(buffer, 0, buffer.Length)
-                            If bytesRead = 0 Then Exit Do
-
-                            Await fileStream.WriteAsync(buffer, 0, bytesRead)
-
-                        Loop
-                    End Using
-                End Using
-            End Using
-        End Using
-        File.Move(destination & ".part", destination, True)
+    ''' <summary>
+    ''' The guide is fetched like any other file, through generic.DownloadFileAsync.
+    ''' </summary>
+    Public Function DownloadFileAsync(url As String, destination As String) As Task
+        Return generic.DownloadFileAsync(url, destination)
     End Function
 
 End Class
