@@ -124,8 +124,8 @@ Public Class channelupdater
 
             ' The recorded time is the live TV category file's write time, kept as it was when
             ' no file was written.
-            Dim fileTimer As FileInfo = New FileInfo(MainWindow.strDataPath + "1-cat")
-            If fileTimer.Exists Then profile.ChannelFileDate = fileTimer.LastWriteTime
+            Dim catFileInfo As FileInfo = New FileInfo(MainWindow.strDataPath + "1-cat")
+            If catFileInfo.Exists Then profile.ChannelFileDate = catFileInfo.LastWriteTime
 
             Me.Cursor = Cursors.Arrow
             Me.Close()
